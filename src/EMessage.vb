@@ -498,7 +498,7 @@ Public Class EMessage
                 If mime.nAttachmentCount Then
                     For i As Integer = 1 To mime.nAttachmentCount
                         Dim fa As New MessageAttachment
-                        fa.FileName = mime.Item(i)
+                        fa.FileName = mime.AttachmentFileName(i)
                         fa.FileImage = mime.AttachmentImage(i)
                         Dim n As Integer = fa.FileImage.Length
                         fa.FileSize = n.ToString

@@ -14,7 +14,7 @@ Public Class ErrorLog
                 ' appended directly.
                 sPath &= "Logs\Paclink Errors.log"
             End If
-            Dim objLog As New IO.StreamWriter(sPath)
+            Dim objLog As New IO.StreamWriter(sPath, True)
             objLog.WriteLine(Format(Date.UtcNow, "yyyy/MM/dd HH:mm ") & sText)
             objLog.Close()
             objLog = Nothing

@@ -59,6 +59,7 @@ Public Interface IChannel
     Property ConnectScript() As String()
     Property InactivityTimeout() As Integer
     Property ScriptTimeout() As Integer
+    Property AGWPEPort() As Integer
 
     Property RemoteHost() As String
     Property RemotePort() As Integer

@@ -12,7 +12,7 @@ Public Class MIMEEncode
     End Sub
 
 
-    Public WithEvents Mime1 As Mime = New Mime()
+    Public WithEvents Mime1 As nsoftware.IPWorks.Mime = New nsoftware.IPWorks.Mime()
 
     Private sMsgBody As String
     Private sTo As String

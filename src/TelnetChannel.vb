@@ -217,7 +217,7 @@ Public Class TelnetChannel
         End Set
     End Property
 
-    Property AGWPEPort() As Integer
+    Property AGWPEPort() As Integer Implements IChannel.AGWPEPort
         Get
         End Get
         Set(ByVal Value As Integer)

@@ -1,0 +1,12 @@
+#!/usr/bin/env bash
+# Copies the built program and the stand-ins from stubs/ into one folder (argument 1), as the start
+# command and the tests run them: Paclink AGW.exe with what it loads, the post-office and updater
+# stand-ins, B2Compress (exe and its launcher script), libdetagger.so, the message-server and AGW
+# Packet Engine stand-ins with their files.
+set -e
+top=$(cd "$(dirname "$0")/.." && pwd)
+dest=$1
+mkdir -p "$dest"
+cp -u "$top"/src/bin/Debug/* "$dest/" 2>/dev/null || true
+for d in "$top"/stubs/*/bin/Debug/net48; do cp -u "$d"/* "$dest/"; done
+cp -u "$top/stubs/B2Compress/B2Compress" "$top/stubs/detagger/libdetagger.so" "$dest/"

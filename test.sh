@@ -1,0 +1,20 @@
+#!/usr/bin/env bash
+# Builds everything (build.sh) and runs the tests under Mono and Xvfb, with the stand-ins that the
+# program calls (B2Compress, libdetagger.so) beside the tests and a private settings registry.
+set -e
+top=$(cd "$(dirname "$0")" && pwd)
+bash "$top/build.sh"
+out="$top/tests/PaclinkAGW.Tests/bin/Debug"
+bash "$top/stubs/lay-out.sh" "$out"
+rm -rf "$out/registry" "$out/TestResults.xml"
+export MONO_IOMAP=all MONO_REGISTRY_PATH="$out/registry" PATH="$out:$PATH"
+cd "$out"
+rc=0
+xvfb-run -a mono "${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe" \
+  PaclinkAGW.Tests.dll -noshadow -xml TestResults.xml "$@" || rc=$?
+if [ -f TestResults.xml ]; then
+  passed=$(grep -o 'passed="[0-9]*"' TestResults.xml | head -1 | tr -dc 0-9)
+  failed=$(grep -o 'failed="[0-9]*"' TestResults.xml | head -1 | tr -dc 0-9)
+  echo "${passed:-0} passed, ${failed:-0} failed"
+fi
+exit $rc
