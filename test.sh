@@ -10,7 +10,7 @@ rm -rf "$out/registry" "$out/TestResults.xml"
 export MONO_IOMAP=all MONO_REGISTRY_PATH="$out/registry" PATH="$out:$PATH"
 cd "$out"
 rc=0
-xvfb-run -a mono "${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe" \
+timeout "${TEST_TIMEOUT:-1200}" xvfb-run -a mono "${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe" \
   PaclinkAGW.Tests.dll -noshadow -xml TestResults.xml "$@" || rc=$?
 if [ -f TestResults.xml ]; then
   passed=$(grep -o 'passed="[0-9]*"' TestResults.xml | head -1 | tr -dc 0-9)

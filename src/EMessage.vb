@@ -63,7 +63,7 @@ Public Class EMessage
 
 
     Private Function ExtractMidFromFilePath(ByVal sFilePath As String) As String
-        Dim sArray() As String = sFilePath.Split("\")
+        Dim sArray() As String = sFilePath.Split("\"c, "/"c)
         Dim sFileName As String
         sFileName = sArray(UBound(sArray))
         Return sFileName.Substring(0, sFileName.IndexOf("."))
@@ -470,7 +470,7 @@ Public Class EMessage
         Try
             Dim mime As New MIMEDecode
             If mime.Decode(FilePath) Then
-                Dim sHdr As String = mime.sHeader.Replace("," & vbCrLf & vbTab, ";")
+                Dim sHdr As String = mime.sHeader.Replace("," & vbCrLf & vbTab, ";").Replace(";" & vbCrLf & vbTab, ";")
                 For Each s As String In Regex.Split(sHdr, vbCrLf)
                     If s.StartsWith("From:") Then
                         From = MakeRadioAddress(ParseAddress(Trim(s.Substring(6))))

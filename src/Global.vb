@@ -230,7 +230,7 @@ Public Module [Global]
             If nPos > -1 Then
                 nLenStr = strLine.Substring(nPos + 1).IndexOf(Chr(34))
                 If nLenStr > -1 Then
-                    strLine = strLine.Replace(strLine.Substring(nPos, nLenStr), "").Trim
+                    strLine = strLine.Replace(strLine.Substring(nPos, nLenStr + 2), "").Trim
                 ElseIf strLine.IndexOf("<") = -1 Then
                     ' An unmatched quote with no angle bracket is treated as unparseable.
                     Return ""
@@ -242,7 +242,7 @@ Public Module [Global]
             If nPos > -1 Then
                 nLenStr = strLine.Substring(nPos + 1).IndexOf(")")
                 If nLenStr > -1 Then
-                    strLine = strLine.Replace(strLine.Substring(nPos, nLenStr), "").Trim
+                    strLine = strLine.Replace(strLine.Substring(nPos, nLenStr + 2), "").Trim
                 ElseIf strLine.IndexOf("<") = -1 Then
                     Return ""
                 End If

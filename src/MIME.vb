@@ -141,9 +141,13 @@ Public Class MIME
                         subMime = New MIME()
                         ' Results are ANDed, so one failing sub-part makes the whole decode False
                         ' while the remaining parts are still processed. The sub-part header goes
-                        ' to a scratch variable and only the top header is returned.
+                        ' to a scratch variable and only the top header is returned. The nested
+                        ' body is decoded on its own and appended to the body built so far.
+                        Dim sNestedBody As String = ""
                         DecodeMIME = DecodeMIME And subMime.DecodeMIME(sDecodedFileName, sScratchHeader, _
-                            lRecurseCounter - 1, FormRef, sBody)
+                            lRecurseCounter - 1, FormRef, sNestedBody)
+                        If sBody <> "" And sNestedBody <> "" Then sBody &= vbCrLf
+                        sBody &= sNestedBody
                     Case "multipart/alternative"
                         '   Rebuild a header so that the part can be decoded again as a multipart message
                         sScratchHeader = "MIME-Version: 1.0" & vbCrLf _
@@ -157,11 +161,11 @@ Public Class MIME
                     Case Else
                         ' A plain text part without a file name is the message body
                         If (sPartContentTypeLC = "text/plain") And (Mime1.PartFilename(i) = "") Then
-                            sBody = Mime1.PartDecodedString(0)
+                            sBody = Mime1.PartDecodedString(i)
                             bTextIsPresent = True
                         ElseIf (sPartContentTypeLC = "text/html") And (Mime1.PartFilename(i) = "") And _
                                 Not bTextIsPresent Then
-                            sBody = ReformatMessageBody(HTMLToText(Mime1.PartDecodedString(0)) _
+                            sBody = ReformatMessageBody(HTMLToText(Mime1.PartDecodedString(i)) _
                                 & vbCrLf & "[Converted from HTML to plain text by Paclink to minimize bulk.]")
                         Else
                             sDecodedFileName = Mime1.PartDecodedFile(i)
@@ -311,7 +315,7 @@ Public Class MIME
     ''' </summary>
     Private Function HTMLToText(ByVal strBody As String) As String
         Dim TextOnly As New StringBuilder
-        Dim AppTitle As String, AppURL As String
+        Dim AppTitle As String = "", AppURL As String
         Dim result As Integer
 
 

@@ -49,9 +49,9 @@ Public Class Router
                         Dim Line As String
                         Dim DeliveredToaccount As Boolean
 
-                        ' Folded address lines ("," then CRLF and tab) are joined with ";" so a
+                        ' Folded address lines ("," or ";" then CRLF and tab) are joined with ";" so a
                         ' long To: or Cc: list becomes one line.
-                        MessageText = Handler.sHeader.Replace("," & vbCrLf & vbTab, ";")
+                        MessageText = Handler.sHeader.Replace("," & vbCrLf & vbTab, ";").Replace(";" & vbCrLf & vbTab, ";")
                         MessageLines = System.Text.RegularExpressions.Regex.Split(MessageText, vbCrLf)
                         For Each Line In MessageLines
                             If Line.StartsWith("To:") Then
@@ -147,7 +147,7 @@ Public Class Router
         Dim Fields() As String
 
         MidStart = sFile
-        Fields = MidStart.Split("\"c)
+        Fields = MidStart.Split("\"c, "/"c)
         ' The last path segment with ".mime" and ".local" removed, so "C:\Paclink\In
         ' Process\ABC123.mime" gives "ABC123".
         sMid = Fields(UBound(Fields)).Replace(".mime", "")

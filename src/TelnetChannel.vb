@@ -38,8 +38,11 @@ Public Class TelnetChannel
     Private nPriority As Integer = 1
     Private bEnabled As Boolean = True
     Private bListen As Boolean = False
-    Private dtConnectionTimer As DateTime
-    Private dtLastFailedConnection As DateTime
+    ''' <summary>
+    ''' Run-time times, not persisted: Mono's SoapFormatter cannot read a DateTime field back.
+    ''' </summary>
+    <NonSerialized()> Private dtConnectionTimer As DateTime
+    <NonSerialized()> Private dtLastFailedConnection As DateTime
     Private sDirectory As String
     Private sSIDTag As String
     Private sLocalCallsign As String = ""

@@ -7,6 +7,6 @@ set -e
 top=$(cd "$(dirname "$0")/.." && pwd)
 dest=$1
 mkdir -p "$dest"
-cp -u "$top"/src/bin/Debug/* "$dest/" 2>/dev/null || true
-for d in "$top"/stubs/*/bin/Debug/net48; do cp -u "$d"/* "$dest/"; done
+find "$top"/src/bin/Debug -maxdepth 1 -type f -exec cp -u -t "$dest/" {} +
+find "$top"/stubs/*/bin/Debug -maxdepth 2 -type f -exec cp -u -t "$dest/" {} +
 cp -u "$top/stubs/B2Compress/B2Compress" "$top/stubs/detagger/libdetagger.so" "$dest/"

@@ -45,3 +45,48 @@ Public Module TestSite
     End Function
 
 End Module
+
+''' <summary>
+''' Answers each message box that the code under test shows with the named button ("Yes", "No",
+''' "OK", "Cancel") and keeps the texts it showed. A timer on the test's thread runs inside the box's
+''' modal loop.
+''' </summary>
+Public Class MessageBoxAnswerer
+    Implements IDisposable
+
+    Public ReadOnly Texts As New List(Of String)
+    Public Answer As String
+    Private WithEvents tmr As New System.Windows.Forms.Timer
+
+    Public Sub New(ByVal sAnswer As String)
+        Answer = sAnswer
+        tmr.Interval = 50
+        tmr.Start()
+    End Sub
+
+    Private Sub tmr_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles tmr.Tick
+        For Each f As System.Windows.Forms.Form In System.Windows.Forms.Application.OpenForms
+            If f.GetType.Name.Contains("MessageBox") Then
+                Dim sText As String = ""
+                For Each fi As Reflection.FieldInfo In f.GetType.GetFields(Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
+                    If fi.FieldType Is GetType(String) Then sText &= CStr(fi.GetValue(f)) & "|"
+                Next
+                Texts.Add(sText)
+                ' A box without the named button (an OK-only notice) is answered OK.
+                For Each sButton As String In {Answer, "OK"}
+                    For Each c As System.Windows.Forms.Control In f.Controls
+                        If TypeOf c Is System.Windows.Forms.Button AndAlso c.Text.Replace("&", "") = sButton Then
+                            CType(c, System.Windows.Forms.Button).PerformClick()
+                            Exit Sub
+                        End If
+                    Next
+                Next
+            End If
+        Next
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        tmr.Dispose()
+    End Sub
+
+End Class

@@ -1,0 +1,67 @@
+Imports System.Windows.Forms
+Imports System.Reflection
+
+''' <summary>
+''' The session log and its viewer (Main.DataToDisplay, LogView) and the settings helpers (rg).
+''' </summary>
+Public Class LogAndSettingsTests
+
+    <Fact>
+    Public Sub ShownLinesAreLoggedViewedAndWrappedForPrinting()
+        Dim sLine As String = "line " & Guid.NewGuid.ToString("N")
+        CType(Window(), IDisplay).DataToDisplay(sLine, "*** ")
+        Dim sLog As String = PaclinkLogsPath & "Paclink " & Format(Date.UtcNow, "yyyyMMdd") & ".log"
+        Assert.Contains("*** " & sLine, File.ReadAllText(sLog))
+
+        Dim v As New LogView
+        v.Show()
+        v.Initialize(sLog)
+        Dim txt As TextBoxBase = CType(v.Controls.Find("txtLogView", True)(0), TextBoxBase)
+        Assert.Equal("Paclink Log Viewer   (Paclink " & Format(Date.UtcNow, "yyyyMMdd") & ".log)", v.Text)
+        Assert.Contains(sLine, txt.Text)
+        Assert.Equal(txt.Text.Length, txt.SelectionStart)
+
+        ' Lines end at a line break; a long one breaks at the first space from the 73rd character,
+        ' one without spaces at 85 characters.
+        txt.Text = "short" & Environment.NewLine & StrDup(80, "w"c) & " " & StrDup(10, "x"c) & " tail" & Environment.NewLine & StrDup(90, "z"c)
+        Dim getText As MethodInfo = GetType(LogView).GetMethod("GetSelectedText", BindingFlags.NonPublic Or BindingFlags.Instance)
+        Assert.True(CBool(getText.Invoke(v, New Object() {True})))
+        Dim lines() As String = CType(GetType(LogView).GetField("sPrintLines", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(v), String())
+        Assert.Equal(New String() {"short", StrDup(80, "w"c), StrDup(10, "x"c) & " tail", StrDup(85, "z"c), "zzzzz"}, lines)
+        txt.Select(0, 5)
+        Assert.True(CBool(getText.Invoke(v, New Object() {False})))
+        txt.Select(0, 0)
+        Assert.False(CBool(getText.Invoke(v, New Object() {False})))
+        v.Close()
+    End Sub
+
+    <Fact>
+    Public Sub SettingsExportImportAndChannelRemoval()
+        Dim sDir As String = Path.Combine(Path.GetTempPath(), "ini-" & Guid.NewGuid.ToString("N"))
+        Directory.CreateDirectory(sDir)
+        rg.SaveSetting("Properties", "Channel Names", "A|B|C|")
+        rg.SaveSetting("Properties", "Port Names", "B|")
+        rg.SaveSetting("B_Channel", "Port", "1")
+        rg.RemoveChannel("B")
+        Assert.Equal("A|C|", rg.GetSetting("Properties", "Channel Names", ""))
+        Assert.Equal("none", rg.GetSetting("Properties", "Port Names", "none"))
+        Assert.Equal("gone", rg.GetSetting("B_Channel", "Port", "gone"))
+        ' Without its key, a channel stays in the lists.
+        rg.RemoveChannel("A")
+        Assert.Equal("A|C|", rg.GetSetting("Properties", "Channel Names", ""))
+
+        rg.SaveSetting("Test Export", "Value", "kept;with semicolon")
+        rg.ExportRegistry2INI(sDir & "\paclink.ini")
+        Assert.Contains(vbTab & "Value;kept;with semicolon", File.ReadAllText(Path.Combine(sDir, "paclink.ini")))
+        rg.SaveSetting("Test Export", "Value", "changed")
+        rg.DeleteParameter("Properties", "Channel Names")
+        Using mb As New MessageBoxAnswerer("Yes")
+            rg.ImportRegistryFromINI(sDir & "\paclink.ini")
+            Assert.Equal(2, mb.Texts.Count)
+        End Using
+        Assert.Equal("kept;with semicolon", rg.GetSetting("Test Export", "Value", ""))
+        Assert.Equal("A|C|", rg.GetSetting("Properties", "Channel Names", ""))
+        Assert.Contains(vbTab & "Value;changed", File.ReadAllText(Path.Combine(sDir, "PaclinkINI.bak")))
+    End Sub
+
+End Class
