@@ -10,6 +10,7 @@ bash "$top/stubs/lay-out.sh" "$run"
 mkdir -p "$run/CMS" "$run/AGWPE"
 [ -f "$run/CMS/accounts.txt" ] || cp "$top/stubs/CMS/accounts.txt" "$run/CMS/"
 cp -n "$top"/stubs/AGWPE/*.INI "$top/stubs/AGWPE/stations.txt" "$run/AGWPE/"
+[ -e "$run/AGWPE/port0.INI" ] || ln -s PORT0.INI "$run/AGWPE/port0.INI"   # Properties looks for port0.INI
 export MONO_IOMAP=all MONO_REGISTRY_PATH="$run/registry" PATH="$run:$PATH"
 cd "$run"
 if ! grep -rqs "Site Callsign" "$run/registry"; then

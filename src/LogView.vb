@@ -187,8 +187,9 @@ Public Class LogView
                     nMaxChars = 0
                 End If
             Else
-                ' CR ends a line. LF, tabs and other control characters are dropped.
-                If ch = ControlChars.Cr Then
+                ' LF ends a line (a log written here has no CR). CR, tabs and other control
+                ' characters are dropped.
+                If ch = ControlChars.Lf Then
                     sPrintLines(nLineNumber) = sb.ToString
                     nLineNumber = nLineNumber + 1
                     ReDim Preserve sPrintLines(nLineNumber)

@@ -35,6 +35,15 @@ Public Class LogAndSettingsTests
         v.Close()
     End Sub
 
+    ''' <summary>
+    ''' Mono keeps settings in memory for a while; what the export reads is on disk.
+    ''' </summary>
+    Private Sub FlushSettings()
+        For Each sKey As String In {"Properties", "Test Export"}
+            Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\\Paclink\\" & sKey).Flush()
+        Next
+    End Sub
+
     <Fact>
     Public Sub SettingsExportImportAndChannelRemoval()
         Dim sDir As String = Path.Combine(Path.GetTempPath(), "ini-" & Guid.NewGuid.ToString("N"))
@@ -51,10 +60,12 @@ Public Class LogAndSettingsTests
         Assert.Equal("A|C|", rg.GetSetting("Properties", "Channel Names", ""))
 
         rg.SaveSetting("Test Export", "Value", "kept;with semicolon")
+        FlushSettings()
         rg.ExportRegistry2INI(sDir & "\paclink.ini")
         Assert.Contains(vbTab & "Value;kept;with semicolon", File.ReadAllText(Path.Combine(sDir, "paclink.ini")))
         rg.SaveSetting("Test Export", "Value", "changed")
         rg.DeleteParameter("Properties", "Channel Names")
+        FlushSettings()
         Using mb As New MessageBoxAnswerer("Yes")
             rg.ImportRegistryFromINI(sDir & "\paclink.ini")
             Assert.Equal(2, mb.Texts.Count)

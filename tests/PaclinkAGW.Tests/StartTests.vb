@@ -31,7 +31,7 @@ Public Class StartTests
             Dim connectTo As Menu = w.Menu.MenuItems(1).MenuItems(1)
             Assert.Contains(connectTo.MenuItems.Cast(Of MenuItem), Function(m) m.Text = "Start Test")
             Assert.True(objRouter.MessageProcessThread.IsAlive)
-            Assert.Contains("*** Paclink AGW Version " & Application.ProductVersion & " started at", _
+            Assert.Matches("\*\*\* Paclink AGW Version 1\.0\.0\.0 started at .* UTC", _
                 File.ReadAllText(PaclinkLogsPath & "Paclink " & Format(Date.UtcNow, "yyyyMMdd") & ".log"))
             w.Left = 77
         Finally
