@@ -305,7 +305,7 @@ Public Class Main
         Dim delayinverval As TimeSpan = Now.Subtract(dtLastPollOnPending)
         ' Pending-message polls are spaced by maxdelay so a message that stays in Pending does not
         ' start a new session on every tick.
-        If delayinverval.Minutes > maxdelay Then
+        If delayinverval.TotalMinutes > maxdelay Then
           barStatus.Text = "Initiating poll with pending message"
           dtLastPollOnPending = Now
           AutoConnectSequence()
