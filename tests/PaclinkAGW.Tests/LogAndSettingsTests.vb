@@ -21,13 +21,16 @@ Public Class LogAndSettingsTests
         Assert.Contains(sLine, txt.Text)
         Assert.Equal(txt.Text.Length, txt.SelectionStart)
 
-        ' Lines end at a line break; a long one breaks at the first space from the 73rd character,
-        ' one without spaces at 85 characters.
-        txt.Text = "short" & Environment.NewLine & StrDup(80, "w"c) & " " & StrDup(10, "x"c) & " tail" & Environment.NewLine & StrDup(90, "z"c)
+        ' Lines end at a line break; a long one breaks at the first space from the 73rd character
+        ' (97th on a landscape printer), one without spaces at 85 characters (111th).
+        Dim bLandscape As Boolean = New System.Drawing.Printing.PrinterSettings().LandscapeAngle <> 0
+        Dim nBreak As Integer = If(bLandscape, 97, 73)
+        Dim nCut As Integer = If(bLandscape, 111, 85)
+        txt.Text = "short" & Environment.NewLine & StrDup(nBreak + 7, "w"c) & " " & StrDup(10, "x"c) & " tail" & Environment.NewLine & StrDup(nCut + 5, "z"c)
         Dim getText As MethodInfo = GetType(LogView).GetMethod("GetSelectedText", BindingFlags.NonPublic Or BindingFlags.Instance)
         Assert.True(CBool(getText.Invoke(v, New Object() {True})))
         Dim lines() As String = CType(GetType(LogView).GetField("sPrintLines", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(v), String())
-        Assert.Equal(New String() {"short", StrDup(80, "w"c), StrDup(10, "x"c) & " tail", StrDup(85, "z"c), "zzzzz"}, lines)
+        Assert.Equal(New String() {"short", StrDup(nBreak + 7, "w"c), StrDup(10, "x"c) & " tail", StrDup(nCut, "z"c), "zzzzz"}, lines)
         txt.Select(0, 5)
         Assert.True(CBool(getText.Invoke(v, New Object() {False})))
         txt.Select(0, 0)
