@@ -634,7 +634,7 @@ Public Class AGWPacketChannel
             Case "d"c
                 ' "*** DISCONNECTED From Station ..." or, when the station never answered,
                 ' "*** DISCONNECTED RETRYOUT With ...". Before the link was up it failed.
-                MainWindow.DataToDisplay(Utilities.GetString(binData), "", False, "RED")
+                MainWindow.DataToDisplay(Utilities.GetString(binData).TrimEnd(ControlChars.Cr, ControlChars.Lf), "", False, "RED")
                 EndLink(eState <> IStates.Connected)
 
             Case "Y"c
