@@ -19,10 +19,13 @@ fi
 listening() { (exec 3<>"/dev/tcp/127.0.0.1/$1") 2>/dev/null; }
 listening 8772 || nohup mono CMS.exe 8772 8773 "$run/CMS" > "$run/Logs/cms.log" 2>&1 &
 listening 8000 || nohup mono AGWPE.exe 8000 "$run/AGWPE" > "$run/Logs/agwpe.log" 2>&1 &
+# Under Mono, other copies are listed by the runtime's file name: starting through a copy of the
+# runtime named "Paclink AGW" lets the program see another running copy and refuse to start.
+cp -u "$(readlink -f "$(command -v mono)")" "$run/Paclink AGW"
 # Mono's Windows Forms now and then fails to open the X display at its first window: start again.
 for try in 1 2 3; do
   rc=0
-  mono "Paclink AGW.exe" 2> "$run/Logs/start.err" || rc=$?
+  "$run/Paclink AGW" "Paclink AGW.exe" 2> "$run/Logs/start.err" || rc=$?
   cat "$run/Logs/start.err" >&2
   [ "$rc" != 0 ] && grep -q "Could not open display" "$run/Logs/start.err" || exit $rc
 done

@@ -610,7 +610,7 @@ Public Class Channels
             If cmbAGWPort.SelectedIndex = -1 Then
                 MsgBox("Select Packet Engine Port!", MsgBoxStyle.Information, "No Packet Engine Port!")
                 Return False
-            ElseIf cmbAGWPort.SelectedText = "AGWPE.INI not found...check Properties" Then
+            ElseIf cmbAGWPort.Text = "AGWPE.INI not found...check Properties" Then
                 MsgBox("Packet Engine INI files could not be found. Check Directories and AGW PE installation!", MsgBoxStyle.Information, "Packet Engine Not Configured!")
                 Return False
             Else

@@ -96,6 +96,10 @@ Public Class LogView
         Dim printFont As Font
         Dim linesPerPage As Single
         Dim yPos, leftMargin As Single
+        ' Measure in hundredths of an inch, the unit of e.MarginBounds (Mono's printer page
+        ' otherwise draws one unit as one point).
+        e.Graphics.PageUnit = GraphicsUnit.Inch
+        e.Graphics.PageScale = 0.01
         printFont = New Font("Courier New", 10)
         ' Height of one printed line.
         linesPerPage = printFont.GetHeight(e.Graphics)

@@ -560,7 +560,12 @@ Public Class Main
     If Uri.TryCreate(e.LinkText, UriKind.Absolute, target) AndAlso _
       (target.Scheme = Uri.UriSchemeHttp OrElse target.Scheme = Uri.UriSchemeHttps OrElse _
        target.Scheme = Uri.UriSchemeFtp OrElse target.Scheme = Uri.UriSchemeMailto) Then
-      Process.Start(target.AbsoluteUri)
+      ' Mono on Unix can't open a web address through Process.Start: hand it to xdg-open there.
+      If Environment.OSVersion.Platform = PlatformID.Unix Then
+        Process.Start("xdg-open", target.AbsoluteUri)
+      Else
+        Process.Start(target.AbsoluteUri)
+      End If
     End If
   End Sub
 

@@ -85,6 +85,7 @@ Class EngineClient
 
     Private tcp As TcpClient
     Private stream As NetworkStream
+    Private ReadOnly nRemotePort As Integer   ' kept for Log: a closed socket has no remote end
     Private ReadOnly Links As New Dictionary(Of String, Link)(StringComparer.OrdinalIgnoreCase)
 
     ''' <summary>A connection: the remote station's socket (Nothing at a node not yet relaying).</summary>
@@ -100,6 +101,7 @@ Class EngineClient
     Public Sub New(ByVal client As TcpClient)
         tcp = client
         stream = client.GetStream
+        nRemotePort = CType(client.Client.RemoteEndPoint, IPEndPoint).Port
     End Sub
 
     Public Sub Run()
@@ -296,7 +298,7 @@ Class EngineClient
     End Function
 
     Private Sub Log(ByVal sText As String)
-        Console.WriteLine(Format(Now, "HH:mm:ss") & " " & CType(tcp.Client.RemoteEndPoint, IPEndPoint).Port & " " & sText)
+        Console.WriteLine(Format(Now, "HH:mm:ss") & " " & nRemotePort & " " & sText)
     End Sub
 
 End Class

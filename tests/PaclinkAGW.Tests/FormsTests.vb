@@ -81,6 +81,8 @@ Public Class FormsTests
             Dim ports As ComboBox = CType(Find(c, "cmbAGWPort"), ComboBox)
             Assert.Equal(New Object() {"AGWPE.INI not found...check Properties"}, ports.Items.Cast(Of Object).ToArray)
             ports.SelectedIndex = 0
+            ' Chosen with the mouse, then Add clicked: the edit text is no longer highlighted.
+            ports.SelectionLength = 0
             Using mb As New MessageBoxAnswerer("OK")
                 Click(c, "btnAdd")
                 Assert.Equal(1, mb.Texts.Count)
