@@ -96,10 +96,10 @@ Public Class LogView
         Dim printFont As Font
         Dim linesPerPage As Single
         Dim yPos, leftMargin As Single
-        ' Measure in hundredths of an inch, the unit of e.MarginBounds (Mono's printer page
-        ' otherwise draws one unit as one point).
-        e.Graphics.PageUnit = GraphicsUnit.Inch
-        e.Graphics.PageScale = 0.01
+        ' e.MarginBounds is in hundredths of an inch, but Mono's printer page draws one unit as one
+        ' point (and ignores PageUnit): scale each page to hundredths of an inch there. Mono keeps the
+        ' transform from page to page, so it is set, not multiplied.
+        If Environment.OSVersion.Platform = PlatformID.Unix Then e.Graphics.Transform = New Drawing2D.Matrix(0.72, 0, 0, 0.72, 0, 0)
         printFont = New Font("Courier New", 10)
         ' Height of one printed line.
         linesPerPage = printFont.GetHeight(e.Graphics)
