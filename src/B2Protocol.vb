@@ -120,7 +120,7 @@ Public Class B2Protocol
     ''' Proposes the next block. With nothing left: FQ after the other side's FF, else FF.
     ''' </summary>
     Private Sub SendProposals(ByVal bAfterFF As Boolean)
-        Dim intCheckSum As Integer
+        Dim colLines As New Collection
         colProposed = New Collection
         While colOutbound.Count > 0 And colProposed.Count < 5
             Dim EMOut As EMessage = colOutbound(1)
@@ -129,17 +129,14 @@ Public Class B2Protocol
             If sProposal <> "" Then
                 colProposed.Add(EMOut)
                 Send(sProposal)
-                For Each c As Char In sProposal & Chr(13)
-                    intCheckSum += Asc(c)
-                Next
+                colLines.Add(sProposal)
             Else
                 ' The message stays in Pending for a later session.
                 chnl.Display.DataToDisplay("Unable to compress message " & EMOut.Mid, "*** ", False, "RED")
             End If
         End While
         If colProposed.Count > 0 Then
-            ' Two's complement of the low byte of the sum of the FC lines, each with its CR.
-            Send("F> " & ((-intCheckSum) And &HFF).ToString("X2"))
+            Send("F> " & BlockChecksum(colLines))
             State = States.WaitingAnswer
         ElseIf bAfterFF Then
             Send("FQ")
@@ -211,13 +208,7 @@ Public Class B2Protocol
     ''' already seen, "+" otherwise.
     ''' </summary>
     Private Sub AnswerProposals(ByVal sText As String)
-        Dim intCheckSum As Integer
-        For Each sProposal As String In colProposals
-            For Each c As Char In sProposal & Chr(13)
-                intCheckSum += Asc(c)
-            Next
-        Next
-        If ((-intCheckSum) And &HFF).ToString("X2") <> sText.Substring(2).Trim Then
+        If BlockChecksum(colProposals) <> sText.Substring(2).Trim Then
             ProtocolError("Proposal checksum error")
             Return
         End If
@@ -250,6 +241,20 @@ Public Class B2Protocol
             SendProposals(False)                'Our turn
         End If
     End Sub
+
+    ''' <summary>
+    ''' The F> checksum of a block: two's complement of the low byte of the sum of its FC lines,
+    ''' each with its CR.
+    ''' </summary>
+    Private Shared Function BlockChecksum(ByVal colLines As Collection) As String
+        Dim intCheckSum As Integer
+        For Each sLine As String In colLines
+            For Each c As Char In sLine & Chr(13)
+                intCheckSum += Asc(c)
+            Next
+        Next
+        Return ((-intCheckSum) And &HFF).ToString("X2")
+    End Function
 
     Private Sub NewInboundMessage()
         EM = New EMessage(Me, chnl.Directory)
