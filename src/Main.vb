@@ -76,6 +76,8 @@ Public Class Main
     txtKeyboard.Enabled = False
     MainWindow = Me
     Initialize()
+    ' Without a site callsign Initialize has asked to close, and start-up goes no further.
+    If SiteCallsign = "" Then Return
     Channels.LoadChannels()
     DataToDisplay("Paclink AGW Version " & Application.ProductVersion & " started at " & _
       Format(DateTime.UtcNow, "yyyy/MM/dd/ HH:mm") & " UTC", "*** ")
@@ -101,7 +103,9 @@ Public Class Main
           End
         End Try
       End If
-      Me.Close()
+      ' Closed once Load has ended: under Mono a form closed inside its Load fails with an exception.
+      Me.BeginInvoke(New MethodInvoker(AddressOf Me.Close))
+      Return
     End If
     SitePassword = rg.GetSetting("Properties Common", "Site Callsign", "")
 
@@ -151,7 +155,7 @@ Public Class Main
 
       Else
         MsgBox("Paclink AGW must have an initial configuration before it can continue...", MsgBoxStyle.Information)
-        Me.Close()
+        Me.BeginInvoke(New MethodInvoker(AddressOf Me.Close))
       End If
     End If
     MidsSeen.LogsPath = PaclinkLogsPath
@@ -408,6 +412,7 @@ Public Class Main
     Else
       DataToDisplay("No autoforward channels configured...", "*** ")
       DataToDisplay("Autoforwarding ended at " & Format(DateTime.UtcNow, "yyyy/MM/dd HH:mm:ss"), "*** ")
+      dtNextPoll = Now.AddMinutes(AutoPollInterval)
     End If
   End Sub
 

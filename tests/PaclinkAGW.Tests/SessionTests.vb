@@ -1,6 +1,7 @@
 Imports System.Net
 Imports System.Net.Sockets
 Imports System.Reflection
+Imports System.Text.RegularExpressions
 Imports System.Threading
 Imports System.Windows.Forms
 
@@ -176,10 +177,24 @@ Public Class SessionTests
                     ".*Trying forwarding on channel Stand-in.*\[CMS-1.0-B2FIHM\$\].*Telnet link disconnected.*Autoforwarding ended", sLog)
                 Assert.DoesNotContain("not successful", sLog)
                 Assert.Equal(IStates.Disconnected, CType(Channels.ChannelsList("Stand-in"), IChannel).State)
-                Dim dtNext As Date = CDate(GetType(Main).GetField("dtNextPoll", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(w))
-                Assert.InRange(dtNext, Now.AddMinutes(59), Now.AddMinutes(61))
+                Dim nextPoll As FieldInfo = GetType(Main).GetField("dtNextPoll", BindingFlags.NonPublic Or BindingFlags.Instance)
+                Assert.InRange(CDate(nextPoll.GetValue(w)), Now.AddMinutes(59), Now.AddMinutes(61))
+
+                ' A due auto poll with no automatic channel says so once, then waits an interval.
+                PaclinkChannelsPath = cms.Folder & "None\"
+                Directory.CreateDirectory(PaclinkChannelsPath)
+                Channels.LoadChannels()
+                AutoPoll = True
+                nextPoll.SetValue(w, Now)
+                nLog = LogText().Length
+                For i As Integer = 1 To 2
+                    GetType(Main).GetMethod("tmrPoll_Tick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(w, {Nothing, EventArgs.Empty})
+                Next
+                Assert.Equal(1, Regex.Matches(LogText().Substring(nLog), "No autoforward channels configured").Count)
+                Assert.InRange(CDate(nextPoll.GetValue(w)), Now.AddMinutes(59), Now.AddMinutes(61))
             End Using
         Finally
+            AutoPoll = False
             PaclinkChannelsPath = sChannels
             Channels.LoadChannels()
             MainWindow = previous

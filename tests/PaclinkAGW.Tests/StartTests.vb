@@ -41,6 +41,25 @@ Public Class StartTests
         End Try
         Assert.Equal("77", rg.GetSetting("Paclink AGW", "Left", ""))
         Assert.True(File.Exists(sData & "Logs/Mids.log"))
+
+        ' Without a site callsign, the offer to start the post-office program (No) ends the start.
+        rg.DeleteParameter("Properties Common", "Site Callsign")
+        Dim router As Router = objRouter
+        w = New Main
+        Try
+            Using mb As New MessageBoxAnswerer("No")
+                w.Show()
+                Application.DoEvents()
+                Assert.Equal(1, mb.Texts.Count)
+            End Using
+            Assert.Same(router, objRouter)
+            Assert.True(w.IsDisposed)
+        Finally
+            rg.SaveSetting("Properties Common", "Site Callsign", Site)
+            SiteCallsign = Site
+            w.Dispose()
+            MainWindow = previous
+        End Try
     End Sub
 
     <Fact>
