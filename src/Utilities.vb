@@ -251,12 +251,14 @@ Public Class Utilities
 
             Dim Counter As Integer = 0
 
-            Dim N As Integer = sIn.IndexOf(sOld)
+            ' An empty phrase matches nowhere. Each further search starts after the replacement
+            ' just made, so a replacement that contains the phrase is not replaced again.
+            Dim N As Integer = If(sOld = "", -1, sIn.IndexOf(sOld))
             While N <> -1
                 sIn = sIn.Substring(0, N) & sNew & sIn.Substring(N + sOld.Length)
                 Counter += 1
                 If Not All Then Exit While
-                N = sIn.IndexOf(sOld)
+                N = sIn.IndexOf(sOld, N + sNew.Length)
             End While
 
             ' Save it to forward file

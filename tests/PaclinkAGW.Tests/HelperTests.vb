@@ -56,6 +56,15 @@ Public Class HelperTests
         Assert.Equal("1 two one two one", File.ReadAllText(sOut))
         Assert.Equal(3, Utilities.ReplacePhraseInFile(sIn, sIn, "one", "1", True))
         Assert.Equal("1 two 1 two 1", File.ReadAllText(sIn))
+        ' A replacement that holds the phrase is not searched again, and an empty phrase is found
+        ' nowhere (each once made the search run for ever).
+        Dim t As Threading.Tasks.Task(Of Integer) = Threading.Tasks.Task.Run(Function() Utilities.ReplacePhraseInFile(sIn, sOut, "1", "11", True))
+        Assert.True(t.Wait(10000))
+        Assert.Equal(3, t.Result)
+        Assert.Equal("11 two 11 two 11", File.ReadAllText(sOut))
+        t = Threading.Tasks.Task.Run(Function() Utilities.ReplacePhraseInFile(sIn, sOut, "", "x", True))
+        Assert.True(t.Wait(10000))
+        Assert.Equal(0, t.Result)
         Assert.Equal(-1, Utilities.ReplacePhraseInFile(sIn & ".missing", sOut, "a", "b"))
     End Sub
 
