@@ -100,7 +100,8 @@ Public Class CheckUpdates
         Dim strNewArray() As String = strVersion.Split("."c)
         Dim i As Integer
         Try
-            For i = 0 To strCurrentArray.Length - 1
+            ' Only the components both versions have are compared; equal ones are no update.
+            For i = 0 To Math.Min(strCurrentArray.Length, strNewArray.Length) - 1
                 If CInt(strNewArray(i)) > CInt(strCurrentArray(i)) Then
                     Return True
                 ElseIf CInt(strNewArray(i)) < CInt(strCurrentArray(i)) Then

@@ -179,6 +179,13 @@ Public Class FormsTests
                 Return u.UpdateAvailable(True) & "|" & mb.Texts.Count & "|" & u.Text
             End Using
         End Function
+        ''' <summary>The running program's version, and whether the check takes sVersion for newer.</summary>
+        Public ReadOnly Version As String = Application.ProductVersion
+        Public Function IsNewer(ByVal sVersion As String) As Boolean
+            Using u As New CheckUpdates
+                Return CBool(GetType(CheckUpdates).GetMethod("IsNewVersion", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(u, {sVersion}))
+            End Using
+        End Function
     End Class
 
     <Fact>
@@ -192,6 +199,10 @@ Public Class FormsTests
             Dim check As UpdateCheck = CType(d.CreateInstanceAndUnwrap(GetType(UpdateCheck).Assembly.FullName, GetType(UpdateCheck).FullName), UpdateCheck)
             Assert.False(File.Exists(sUpdater))
             Assert.Equal("False|0|Checking for Updates", check.Run())
+            ' A version with fewer parts is compared on those it has: the same major number is no update.
+            Dim sMajor As String = check.Version.Split("."c)(0)
+            Assert.False(check.IsNewer(sMajor))
+            Assert.True(check.IsNewer(CStr(CInt(sMajor) + 1)))
             Try
                 File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Paclink AutoUpdate.exe"), sUpdater)
             Catch ex As UnauthorizedAccessException
