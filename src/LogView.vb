@@ -71,8 +71,7 @@ Public Class LogView
             ' PrintPage carries nCurrentLine across pages, so it must start at 0 for each print
             ' job.
             nCurrentLine = 0
-            GetSelectedText(True)
-            PrintDoc.Print()
+            If GetSelectedText(True) Then PrintDoc.Print()
         Catch ex As Exception
             ErrorLog.Write("AGW" & Application.ProductVersion & " [21] " & ex.ToString)
             MsgBox(Err.Description)
@@ -83,8 +82,7 @@ Public Class LogView
         Try
             PrintDoc.DocumentName = "Log file for Paclink"
             nCurrentLine = 0
-            GetSelectedText(False)
-            PrintDoc.Print()
+            If GetSelectedText(False) Then PrintDoc.Print()
         Catch ex As Exception
             ErrorLog.Write("AGW" & Application.ProductVersion & " [22] " & ex.ToString)
             MsgBox(Err.Description)
@@ -140,8 +138,9 @@ Public Class LogView
         Dim nLineNumber As Integer
         Dim cChars() As Char
 
-        ' A nonzero angle counts as True.
-        If PageSetup.PageSettings.PrinterSettings.LandscapeAngle Then
+        ' The page's orientation, as set in Page Setup; without a printer (nothing can be
+        ' printed then) it can't be read, and portrait is taken.
+        If PageSetup.PageSettings.PrinterSettings.IsValid AndAlso PageSetup.PageSettings.Landscape Then
             nPageWidth = 96 'Max chars per line
             nMaxPagewidth = 110 'Max chars per line
         Else

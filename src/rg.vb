@@ -27,6 +27,7 @@ Public Class rg
         Try
             'Try retrieving a string value.
             returnValue = CType(pkey.GetValue(sParameter), String)
+            pkey.Close()
 
             'If we get here, and the value is an empty string, use the default.
             If returnValue = "" Then returnValue = sDefault
@@ -44,6 +45,7 @@ Public Class rg
         ' first.
         pkey = Registry.LocalMachine.CreateSubKey(Paclink & sFunction)
         pkey.SetValue(sParameter, sValue)
+        pkey.Close()
     End Sub
 
     Public Shared Sub DeleteParameter(ByVal sFunction As String, ByVal sParameter As String)
@@ -55,6 +57,7 @@ Public Class rg
             pkey.DeleteValue(sParameter)
         Catch
         End Try
+        pkey.Close()
     End Sub
 
     Public Shared Sub RemoveAccount(ByVal sAccountName As String)
@@ -139,7 +142,11 @@ Public Class rg
             Exit Sub
         End Try
 
-        'Get a list of subkey names under the Paclink key.
+        'Get a list of subkey names under the Paclink key. Without the key the file stays empty.
+        If pkey Is Nothing Then
+            INIWriter.Close()
+            Exit Sub
+        End If
         SubKeys = pkey.GetSubKeyNames
 
         'Loop through subkeys. Get subkey names with GetValueNames, subkey values with
@@ -201,11 +208,12 @@ Public Class rg
                 ErrorLog.Write("Exception in ImportRegistryFromINI: " & ex.ToString)
                 Exit Sub
             End Try
-            ' ReadLine returns Nothing at end of file, which makes StartsWith throw and ends the
-            ' loop. A malformed line ends it the same way, and lines before it stay applied.
+            ' ReadLine returns Nothing at end of file, which ends the loop. A malformed line or a
+            ' failed write ends the import there, with a message; lines before it stay applied.
             Do
                 Try
                     Line = INIReader.ReadLine
+                    If Line Is Nothing Then Exit Do
                     If Line.StartsWith(ControlChars.Tab) Then
                         Line = Line.Substring(1)
                         i = InStr(Line, ";")
@@ -218,8 +226,10 @@ Public Class rg
                         ' for the value lines that follow.
                         sRegPath = Line
                     End If
-                Catch
-                    Exit Do
+                Catch ex As Exception
+                    INIReader.Close()
+                    MsgBox("File " & sINIFilename & " was not fully imported to Paclink Registry: " & ex.Message, vbOKOnly)
+                    Exit Sub
                 End Try
             Loop
             Try

@@ -21,11 +21,10 @@ Public Class LogAndSettingsTests
         Assert.Contains(sLine, txt.Text)
         Assert.Equal(txt.Text.Length, txt.SelectionStart)
 
-        ' Lines end at a line break; a long one breaks at the first space from the 73rd character
-        ' (97th on a landscape printer), one without spaces at 85 characters (111th).
-        Dim bLandscape As Boolean = New System.Drawing.Printing.PrinterSettings().LandscapeAngle <> 0
-        Dim nBreak As Integer = If(bLandscape, 97, 73)
-        Dim nCut As Integer = If(bLandscape, 111, 85)
+        ' Lines end at a line break; a long one breaks at the first space from the 73rd character,
+        ' one without spaces at 85 characters, on the portrait page that Page Setup starts with.
+        Dim nBreak As Integer = 73
+        Dim nCut As Integer = 85
         txt.Text = "short" & Environment.NewLine & StrDup(nBreak + 7, "w"c) & " " & StrDup(10, "x"c) & " tail" & Environment.NewLine & StrDup(nCut + 5, "z"c)
         Dim getText As MethodInfo = GetType(LogView).GetMethod("GetSelectedText", BindingFlags.NonPublic Or BindingFlags.Instance)
         Assert.True(CBool(getText.Invoke(v, New Object() {True})))
@@ -35,6 +34,16 @@ Public Class LogAndSettingsTests
         Assert.True(CBool(getText.Invoke(v, New Object() {False})))
         txt.Select(0, 0)
         Assert.False(CBool(getText.Invoke(v, New Object() {False})))
+        ' Print Selection with nothing selected prints nothing; Print All prints.
+        Dim nJobs As Integer
+        AddHandler v.PrintDoc.BeginPrint, Sub(s, e)
+                                              nJobs += 1
+                                              e.Cancel = True
+                                          End Sub
+        v.mnuPrintSelection.PerformClick()
+        Assert.Equal(0, nJobs)
+        v.mnuPrintAll.PerformClick()
+        Assert.Equal(1, nJobs)
         v.Close()
     End Sub
 
@@ -46,6 +55,14 @@ Public Class LogAndSettingsTests
             Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\\Paclink\\" & sKey).Flush()
         Next
     End Sub
+
+    ''' <summary>Exports from the settings registry that MONO_REGISTRY_PATH names when made.</summary>
+    Public Class RegistryExport
+        Inherits MarshalByRefObject
+        Public Sub Run(ByVal sFile As String)
+            rg.ExportRegistry2INI(sFile)
+        End Sub
+    End Class
 
     <Fact>
     Public Sub SettingsExportImportAndChannelRemoval()
@@ -76,6 +93,26 @@ Public Class LogAndSettingsTests
         Assert.Equal("kept;with semicolon", rg.GetSetting("Test Export", "Value", ""))
         Assert.Equal("A|C|", rg.GetSetting("Properties", "Channel Names", ""))
         Assert.Contains(vbTab & "Value;changed", File.ReadAllText(Path.Combine(sDir, "PaclinkINI.bak")))
+
+        ' A line without ";" stops the import, and the user is not told it succeeded.
+        File.WriteAllText(Path.Combine(sDir, "bad.ini"), "Test Export" & vbLf & vbTab & "no semicolon" & vbLf)
+        Using mb As New MessageBoxAnswerer("Yes")
+            rg.ImportRegistryFromINI(sDir & "\bad.ini")
+            Assert.Equal(2, mb.Texts.Count)
+            Assert.DoesNotContain("successfully", mb.Texts(1))
+        End Using
+
+        ' Without the program key (an empty registry, in a domain of its own) the file is empty.
+        Dim sStore As String = Environment.GetEnvironmentVariable("MONO_REGISTRY_PATH")
+        Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(sDir, "registry"))
+        Dim d As AppDomain = AppDomain.CreateDomain("empty registry", Nothing, AppDomain.CurrentDomain.SetupInformation)
+        Try
+            CType(d.CreateInstanceAndUnwrap(GetType(RegistryExport).Assembly.FullName, GetType(RegistryExport).FullName), RegistryExport).Run(sDir & "\empty.ini")
+        Finally
+            AppDomain.Unload(d)
+            Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", sStore)
+        End Try
+        Assert.Equal("", File.ReadAllText(Path.Combine(sDir, "empty.ini")))
     End Sub
 
 End Class
