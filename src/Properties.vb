@@ -75,9 +75,6 @@ Public Class Properties
             If MsgBox("The Packet Engine path is incorrect or the Engine does not yet have any ports installed!", MsgBoxStyle.OkCancel) = MsgBoxResult.Cancel Then Return
         End If
         PollOnReceivedMessage = chkAutoSend.Checked
-        rg.SaveSetting("Paclink AGW", "Auto Poll", AutoPoll.ToString, True)
-        rg.SaveSetting("Paclink AGW", "Poll on Received Message", PollOnReceivedMessage.ToString, True)
-        rg.SaveSetting("Paclink AGW", "Auto Poll Interval", AutoPollInterval.ToString, True)
         AGWHost = txtAGWHost.Text
         Try
             AGWTCPPort = CInt(txtAGWTCPPort.Text)
@@ -85,6 +82,9 @@ Public Class Properties
             MsgBox("AGW TCP Port must be an integer!")
             Return
         End Try
+        rg.SaveSetting("Paclink AGW", "Auto Poll", AutoPoll.ToString, True)
+        rg.SaveSetting("Paclink AGW", "Poll on Received Message", PollOnReceivedMessage.ToString, True)
+        rg.SaveSetting("Paclink AGW", "Auto Poll Interval", AutoPollInterval.ToString, True)
         AGWUserId = txtUserId.Text
         AGWPassword = txtPassword.Text
         rg.SaveSetting("Paclink AGW", "AGW Path", AGWPath, True)
