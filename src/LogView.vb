@@ -114,7 +114,8 @@ Public Class LogView
             Catch
                 Exit Sub
             End Try
-        Loop Until yPos >= e.MarginBounds.Bottom Or nCurrentLine > UBound(sPrintLines)
+            ' The page ends when the next line would reach below the bottom margin.
+        Loop Until yPos + 2 * linesPerPage > e.MarginBounds.Bottom Or nCurrentLine > UBound(sPrintLines)
 
         ' Setting HasMorePages makes PrintDocument call this handler again for the next page,
         ' starting from nCurrentLine.

@@ -261,10 +261,12 @@ Public Class Utilities
                 N = sIn.IndexOf(sOld, N + sNew.Length)
             End While
 
-            ' Save it to forward file
+            ' Save it to forward file. The text is converted first, so a character that fails
+            ' conversion leaves Dest as it was and no file open.
+            Dim binOut() As Byte = GetBytes(sIn)
             File.Delete(Dest)
             Dim fsOut As New FileStream(Dest, FileMode.Create)
-            fsOut.Write(GetBytes(sIn), 0, sIn.Length)
+            fsOut.Write(binOut, 0, sIn.Length)
             fsOut.Flush()
             fsOut.Close()
 

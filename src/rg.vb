@@ -74,8 +74,9 @@ Public Class rg
 
         'This should remove a radio channel from the registry and from the channel and port lists.
         Try
-            ' If this delete throws, the catch skips both name-list updates below.
-            Registry.LocalMachine.DeleteSubKey(Paclink & sChannelName & "_Channel")
+            ' The channel's key goes with any subkeys; a missing key is no error, so the name lists
+            ' below are updated either way.
+            Registry.LocalMachine.DeleteSubKeyTree(Paclink & sChannelName & "_Channel", False)
             ' Each list entry ends with "|", so the leading "|" lets the first name match too.
             ' Removing B from "A|B|C|" gives "|A|C|", then "A|C|".
             Names = "|" & GetSetting("Properties", "Channel Names", "")

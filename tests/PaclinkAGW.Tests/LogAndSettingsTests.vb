@@ -75,9 +75,9 @@ Public Class LogAndSettingsTests
         Assert.Equal("A|C|", rg.GetSetting("Properties", "Channel Names", ""))
         Assert.Equal("none", rg.GetSetting("Properties", "Port Names", "none"))
         Assert.Equal("gone", rg.GetSetting("B_Channel", "Port", "gone"))
-        ' Without its key, a channel stays in the lists.
+        ' A channel without its key leaves the lists too.
         rg.RemoveChannel("A")
-        Assert.Equal("A|C|", rg.GetSetting("Properties", "Channel Names", ""))
+        Assert.Equal("C|", rg.GetSetting("Properties", "Channel Names", ""))
 
         rg.SaveSetting("Test Export", "Value", "kept;with semicolon")
         FlushSettings()
@@ -91,7 +91,7 @@ Public Class LogAndSettingsTests
             Assert.Equal(2, mb.Texts.Count)
         End Using
         Assert.Equal("kept;with semicolon", rg.GetSetting("Test Export", "Value", ""))
-        Assert.Equal("A|C|", rg.GetSetting("Properties", "Channel Names", ""))
+        Assert.Equal("C|", rg.GetSetting("Properties", "Channel Names", ""))
         Assert.Contains(vbTab & "Value;changed", File.ReadAllText(Path.Combine(sDir, "PaclinkINI.bak")))
 
         ' A line without ";" stops the import, and the user is not told it succeeded.
