@@ -107,7 +107,7 @@ Public Class Main
       Me.BeginInvoke(New MethodInvoker(AddressOf Me.Close))
       Return
     End If
-    SitePassword = rg.GetSetting("Properties Common", "Site Callsign", "")
+    SitePassword = rg.GetSetting("Properties Common", "Site Password", "")
 
     'Read Common Settings
     PollOnReceivedMessage = CBool(rg.GetSetting("Paclink AGW", "Poll on Received Message", "True"))
