@@ -241,9 +241,10 @@ Public Class Channels
                 txtTelnetPassword.Text = ""
                 txtTelnetPort.Text = ""
                 ' Since the AGW Packet selection is a drop down list, need to also adjust
-                ' cmbAGWPort.SelectedIndex which is -1 when no connection.
+                ' cmbAGWPort.SelectedIndex which is -1 when no connection. A stored port beyond
+                ' the ports listed now is not selected.
                 ReadAGWFile()
-                If Not IsNothing(chnl.AGWPEPort) Then cmbAGWPort.SelectedIndex = chnl.AGWPEPort - 1
+                If chnl.AGWPEPort <= cmbAGWPort.Items.Count Then cmbAGWPort.SelectedIndex = chnl.AGWPEPort - 1
 
             Else ' 20060622
                 ' This is a remote Telnet Channel. Set packet connections boxes to zero.
@@ -270,6 +271,13 @@ Public Class Channels
 
     Private Sub btnAdd_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnAdd.Click
         ' This function is called when adding a new channel.
+        ' A name already in use is refused before the Text assignment below, which would select
+        ' that channel and save it in place of the new one.
+        If ChannelsList.Contains(cmbChannelName.Text.Trim()) Then
+            MsgBox("Oops, sorry, a channel named " & cmbChannelName.Text.Trim() & " already exists...", MsgBoxStyle.Information)
+            cmbChannelName.Focus()
+            Exit Sub
+        End If
         cmbChannelName.Text = cmbChannelName.Text.Trim()
         ' These characters are barred because the name becomes a file name under
         ' PaclinkChannelsPath. Barring "<" also keeps any name from matching the "<Add New
@@ -312,6 +320,11 @@ Public Class Channels
 
     Private Sub btnUpdate_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnUpdate.Click
         ' This function is called when updating an existing channel.
+        If ChannelsList.Contains(cmbChannelName.Text) AndAlso ChannelsList(cmbChannelName.Text) IsNot chnl Then
+            MsgBox("Oops, sorry, a channel named " & cmbChannelName.Text & " already exists...", MsgBoxStyle.Information)
+            cmbChannelName.Focus()
+            Exit Sub
+        End If
         If Not SetChannelValues() Then Exit Sub
         ' Option Compare Text makes this comparison ignore case, so renaming "abc" to "ABC" does
         ' not reload the list. sSelectedName is also cleared whenever chkEnabled gets checked,

@@ -55,13 +55,24 @@ Public Class FormsTests
             Assert.True(File.Exists(sFile))
             Assert.True(Channels.ChannelsList.Contains("Pkt Test"))
             Assert.Contains("Pkt Test", ConnectMenu())
+            ' A telnet channel of that name is refused (typed: a trailing space, so setting Text does not select it).
+            CType(Find(c, "rdoTelnet"), RadioButton).Checked = True
+            Find(c, "cmbChannelName").Text = "Pkt Test "
+            Using mb As New MessageBoxAnswerer("OK")
+                Click(c, "btnAdd")
+                Assert.Contains("already exists", Assert.Single(mb.Texts))
+            End Using
+            Assert.False(File.Exists(PaclinkChannelsPath & "Pkt Test.telnet"))
             Dim names As ComboBox = CType(Find(c, "cmbChannelName"), ComboBox)
             names.SelectedIndex = names.Items.IndexOf("Pkt Test")
             Find(c, "cmbPriority").Text = "2"
             Click(c, "btnUpdate")
             Channels.LoadChannels()
             Assert.Equal(2, CType(Channels.ChannelsList("Pkt Test"), IChannel).Priority)
+            ' The engine now lists no port: the stored port 1 is left unselected.
+            File.WriteAllText(rg.GetSetting("Paclink AGW", "AGW Path", "") & "AGWPE.INI", "[MAIN]" & vbLf)
             names.SelectedIndex = names.Items.IndexOf("Pkt Test")
+            Assert.Equal(-1, ports.SelectedIndex)
             Click(c, "btnRemove")
             Assert.False(File.Exists(sFile))
             Assert.False(Channels.ChannelsList.Contains("Pkt Test"))
