@@ -28,7 +28,7 @@ Public Class InitialProtocol
     Private bIFlag As Boolean   'Varies by I flag present or not
     Private bKeyboard As Boolean
     Private bWL2KForwarding As Boolean
-    Private OutboundMessageCollection As Collection
+    Private OutboundMessageCollection As New Collection
     Private tmrDisconnect As New Timers.Timer
     Private sbdInput As System.Text.StringBuilder = Nothing
     '*************************************************************
@@ -189,8 +189,8 @@ Public Class InitialProtocol
                     Me.Send("", True)                         'Send a <CR> to clear any garbage from the remote TNC
                     Me.Send("[" & chnl.SIDTag & "B2FIHM$]", True)     'Send our SID when connecting to a new station
                     If Not bKeyboard Then GetPendingOutboundMessages()
-                    ' OutboundMessageCollection is only created in GetPendingOutboundMessages when
-                    ' the base callsigns match, so Count here relies on an earlier match.
+                    ' OutboundMessageCollection is refilled in GetPendingOutboundMessages only when
+                    ' the base callsigns match; otherwise it stays empty and QTC is 0.
                     Send(chnl.RemoteCallsign & " DE " & chnl.LocalCallsign & " QTC " & OutboundMessageCollection.Count.ToString & ">", True)
                 Case States.NewOutboundConnection
                     If Not IsNothing(pt) Then
@@ -297,11 +297,15 @@ Public Class InitialProtocol
                 'Add any new inbound protocol option here.
                 If sUpText.StartsWith("[") And sText.EndsWith("]") Then
                     ParseInboundSID(sText)
-                    If Not bKeyboard Then
+                    If State = States.Disconnecting Then
+                        ' The SID was refused; the link closes when the disconnect timer fires.
+                    ElseIf Not bKeyboard Then
                         pt = New B2Protocol
+                        pt.Initialize(chnl, sConnectionCallsign, OutboundMessageCollection, True)
+                        NewState(States.ConnectionEstablished)
+                    Else
+                        NewState(States.KeyboardOnly)
                     End If
-                    pt.Initialize(chnl, sConnectionCallsign, OutboundMessageCollection, True)
-                    NewState(States.ConnectionEstablished)
                 End If
             Case States.NewOutboundConnection
                 'Add any new outbound protocol option here
@@ -354,7 +358,7 @@ Public Class InitialProtocol
     Private Sub AppendBuffer(ByRef Buffer() As Byte, ByVal Incoming() As Byte)
         Dim nPos As Integer = UBound(Buffer) + 1
 
-        ReDim Preserve Buffer(UBound(Buffer) + 1 + UBound(Incoming) + 1)
+        ReDim Preserve Buffer(UBound(Buffer) + 1 + UBound(Incoming))
         ' Incoming is copied starting at the old length of Buffer.
         Array.Copy(Incoming, 0, Buffer, nPos, UBound(Incoming) + 1)
     End Sub

@@ -261,6 +261,24 @@ Public Class B2ProtocolTests
     End Sub
 
     <Fact>
+    Public Sub InboundStationGetsThePromptAndKeyboardModeStartsNoProtocol()
+        ' A station other than the remote callsign: nothing pending for it, QTC 0.
+        Dim l As Link = NewLink()
+        Dim ip As New InitialProtocol
+        ip.Initialize(l)
+        ip.LinkState(IConnection.InboundConnection, "N0XYZ")
+        Assert.Equal({"[Test-1.0-B2FIHM$]", "N0CMS DE N0ABC QTC 0>"}, l.Lines)
+        ' Keyboard mode: the station's SID starts no protocol and typed lines go out.
+        l.ForwardingMode = IForwardingMode.Keyboard
+        ip = New InitialProtocol
+        ip.Initialize(l)
+        ip.LinkState(IConnection.InboundConnection, "N0CMS")
+        ip.ChannelInput(Text("[FBB-1.0-B2FHM$]" & vbLf))
+        ip.KeyboardInput("Hello")
+        Assert.Equal({"[Test-1.0-B2FIHM$]", "N0CMS DE N0ABC QTC 0>", "Hello"}, l.Lines)
+    End Sub
+
+    <Fact>
     Public Sub AnswersBlocksOfFiveAndTurns()
         Dim l As Link = NewLink()
         Dim sDir As String = l.Directory & "Pending"
