@@ -77,6 +77,7 @@ Public Class Channels
                     "Paclink\Channels directory and set up a new channels using this version.", MsgBoxStyle.Information)
                     ' A file that fails to deserialize stops the loop. Channels later in the
                     ' directory listing are not loaded, and those before it stay in ChannelsList.
+                    fls.Close()
                     Exit For
                 End Try
                 agwchan.Initialize("")
@@ -88,6 +89,7 @@ Public Class Channels
                     MsgBox("Error in deserialization of channel: " & flinf.Name & vbCr & _
                     "likely do to version incompatibility. Try deleting all .telnet files from the " & vbCr & _
                     "Paclink\Channels directory and set up a new channels using this version.", MsgBoxStyle.Information)
+                    fls.Close()
                     Exit For
                 End Try
                 tlchan.Initialize("")
@@ -309,7 +311,7 @@ Public Class Channels
             ' File system error's will be avoided by linking buttons only after 
             ' reading the files, but there still may be possible permission errors
             ' at the OS level, so possisible exceptions are caught here.
-            Kill(PaclinkChannelsPath & cmbChannelName.Text & ".*")
+            Kill(PaclinkChannelsPath & cmbChannelName.Text & If(chnl.ChannelType = IChannelType.Telnet, ".telnet", ".agwpe"))
             LoadChannels()
             SetChannelNamesDisplay()
             MainWindow.UpdateChannelsList()
@@ -493,6 +495,7 @@ Public Class Channels
                 ' The Do loop above has no exit of its own. At end of file ReadLine returns
                 ' Nothing, Split throws, and this Catch is where the port's entry is added.
                 cmbAGWPort.Items.Add((i + 1) & ": " & sType & " Frequency:" & sFreq & " Port:" & sPort)
+                AGWSR.Close()
                 AGWSR = Nothing
             End Try
         Next

@@ -48,7 +48,9 @@ Public Class TCPIPClient
         If bConnected Then
             len = bin.Length - 1
             If len < 2000 Then
-                PendingOutbound.Add(bin) 'Keep everything on the outbound to allow visibility to backlog
+                SyncLock PendingOutbound
+                    PendingOutbound.Add(bin) 'Keep everything on the outbound to allow visibility to backlog
+                End SyncLock
             Else
                 ' Each full 2000-byte chunk is queued here. The loop stops at the offset whose
                 ' chunk would reach the last byte, and that chunk is left to the remainder
@@ -58,7 +60,9 @@ Public Class TCPIPClient
                     If offset + 2000 >= len Then Exit For
                     buffer = New Byte(1999) {}
                     Array.Copy(bin, offset, buffer, 0, 2000)
-                    PendingOutbound.Add(buffer)
+                    SyncLock PendingOutbound
+                        PendingOutbound.Add(buffer)
+                    End SyncLock
                 Next
                 ' Remainder size, since len is the last index. For 4500 bytes: 4499 - 4000 + 1
                 ' = 500.
@@ -66,7 +70,9 @@ Public Class TCPIPClient
                 If cnt > 0 Then
                     buffer = New Byte(cnt - 1) {}
                     Array.Copy(bin, offset, buffer, 0, cnt)
-                    PendingOutbound.Add(buffer)
+                    SyncLock PendingOutbound
+                        PendingOutbound.Add(buffer)
+                    End SyncLock
                 End If
             End If
         End If
@@ -76,12 +82,14 @@ Public Class TCPIPClient
         Dim bin() As Byte
         ' Items come out first-in first-out. The Collection index starts at 1. Returns Nothing
         ' when the queue is empty.
-        If PendingInbound.Count > 0 Then
-            bin = CType(PendingInbound.Item(1), Byte())
-            PendingInbound.Remove(1)
-        Else
-            Return Nothing
-        End If
+        SyncLock PendingInbound
+            If PendingInbound.Count > 0 Then
+                bin = CType(PendingInbound.Item(1), Byte())
+                PendingInbound.Remove(1)
+            Else
+                Return Nothing
+            End If
+        End SyncLock
         Return bin
     End Function
 
@@ -123,7 +131,7 @@ Public Class TCPIPClient
             Dim buffer() As Byte
             Try
                 If PendingOutbound.Count > 0 Then
-                    SyncLock ClientThread
+                    SyncLock PendingOutbound
                         buffer = CType(PendingOutbound.Item(1), Byte())
                         PendingOutbound.Remove(1)
                     End SyncLock
@@ -165,7 +173,7 @@ Public Class TCPIPClient
 
 
                 If nBytes > 0 Then
-                    SyncLock ClientThread
+                    SyncLock PendingInbound
                         PendingInbound.Add(bin)
                     End SyncLock
                     Try
@@ -185,7 +193,7 @@ Public Class TCPIPClient
                 If Not bLinger Then Exit Do
                 Try
                     While PendingOutbound.Count > 0
-                        SyncLock ClientThread
+                        SyncLock PendingOutbound
                             buffer = CType(PendingOutbound.Item(1), Byte())
                             PendingOutbound.Remove(1)
                         End SyncLock

@@ -386,12 +386,15 @@ Public Class TelnetChannel
                 ' overwritten and sign-in starts from Callsign.
                 eState = IStates.Connecting
                 ' On refusal, LinkFailed stops the disconnect and link-failed handlers from
-                ' printing a second message, and the protocol is told the link is down.
+                ' printing a second message, the protocol is told the link is down and the
+                ' client is closed, so tcp is Nothing again.
                 If Not tcp.Connect(sRemoteHost, nRemotePort) Then
                     MainWindow.DataToDisplay("Connection request to " & sRemoteCallsign & " failed at " & _
                         Format(Date.UtcNow, "yyyy/MM/dd HH:mm UTC"), "*** ", False, "RED")
                     eState = IStates.LinkFailed
                     Protocol.LinkState(IConnection.Disconnected, "")
+                    tcp.Close()
+                    tcp = Nothing
                     Return False
                 End If
 
@@ -438,18 +441,19 @@ Public Class TelnetChannel
     End Sub
 
     ''' <summary>
-    ''' Only asks the client to close. State, protocol and tcp are torn down in OnDisconnected.
+    ''' Only asks the client to close, and does nothing to a link already closed. State, protocol
+    ''' and tcp are torn down in OnDisconnected.
     ''' </summary>
     Overridable Sub Disconnect() Implements IChannel.Disconnect
 
-        tcp.Disconnect()
+        If Not IsNothing(tcp) Then tcp.Disconnect()
         dtConnectionTimer = Now
 
     End Sub
 
     Overridable Sub CloseChannel() Implements IChannel.CloseChannel
 
-        tcp.Disconnect()
+        If Not IsNothing(tcp) Then tcp.Disconnect()
 
     End Sub
 

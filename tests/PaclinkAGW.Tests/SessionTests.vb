@@ -144,6 +144,9 @@ Public Class SessionTests
                 c = Session(cms.Port, "wrong")
                 Assert.Contains("Login failed", SessionText(w))
                 Assert.Equal(IStates.Disconnected, c.State)
+                ' Disconnect and close on a link already closed do nothing.
+                c.Disconnect()
+                c.CloseChannel()
             End Using
         Finally
             MainWindow = previous
