@@ -77,6 +77,7 @@ Public Class Channels
                     "Paclink\Channels directory and set up a new channels using this version.", MsgBoxStyle.Information)
                     ' A file that fails to deserialize stops the loop. Channels later in the
                     ' directory listing are not loaded, and those before it stay in ChannelsList.
+                    fls.Close()
                     Exit For
                 End Try
                 agwchan.Initialize("")
@@ -88,6 +89,7 @@ Public Class Channels
                     MsgBox("Error in deserialization of channel: " & flinf.Name & vbCr & _
                     "likely do to version incompatibility. Try deleting all .telnet files from the " & vbCr & _
                     "Paclink\Channels directory and set up a new channels using this version.", MsgBoxStyle.Information)
+                    fls.Close()
                     Exit For
                 End Try
                 tlchan.Initialize("")
@@ -241,9 +243,10 @@ Public Class Channels
                 txtTelnetPassword.Text = ""
                 txtTelnetPort.Text = ""
                 ' Since the AGW Packet selection is a drop down list, need to also adjust
-                ' cmbAGWPort.SelectedIndex which is -1 when no connection.
+                ' cmbAGWPort.SelectedIndex which is -1 when no connection. A stored port beyond
+                ' the ports listed now is not selected.
                 ReadAGWFile()
-                If Not IsNothing(chnl.AGWPEPort) Then cmbAGWPort.SelectedIndex = chnl.AGWPEPort - 1
+                If chnl.AGWPEPort <= cmbAGWPort.Items.Count Then cmbAGWPort.SelectedIndex = chnl.AGWPEPort - 1
 
             Else ' 20060622
                 ' This is a remote Telnet Channel. Set packet connections boxes to zero.
@@ -270,6 +273,13 @@ Public Class Channels
 
     Private Sub btnAdd_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnAdd.Click
         ' This function is called when adding a new channel.
+        ' A name already in use is refused before the Text assignment below, which would select
+        ' that channel and save it in place of the new one.
+        If ChannelsList.Contains(cmbChannelName.Text.Trim()) Then
+            MsgBox("Oops, sorry, a channel named " & cmbChannelName.Text.Trim() & " already exists...", MsgBoxStyle.Information)
+            cmbChannelName.Focus()
+            Exit Sub
+        End If
         cmbChannelName.Text = cmbChannelName.Text.Trim()
         ' These characters are barred because the name becomes a file name under
         ' PaclinkChannelsPath. Barring "<" also keeps any name from matching the "<Add New
@@ -301,7 +311,7 @@ Public Class Channels
             ' File system error's will be avoided by linking buttons only after 
             ' reading the files, but there still may be possible permission errors
             ' at the OS level, so possisible exceptions are caught here.
-            Kill(PaclinkChannelsPath & cmbChannelName.Text & ".*")
+            Kill(PaclinkChannelsPath & cmbChannelName.Text & If(chnl.ChannelType = IChannelType.Telnet, ".telnet", ".agwpe"))
             LoadChannels()
             SetChannelNamesDisplay()
             MainWindow.UpdateChannelsList()
@@ -312,6 +322,11 @@ Public Class Channels
 
     Private Sub btnUpdate_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnUpdate.Click
         ' This function is called when updating an existing channel.
+        If ChannelsList.Contains(cmbChannelName.Text) AndAlso ChannelsList(cmbChannelName.Text) IsNot chnl Then
+            MsgBox("Oops, sorry, a channel named " & cmbChannelName.Text & " already exists...", MsgBoxStyle.Information)
+            cmbChannelName.Focus()
+            Exit Sub
+        End If
         If Not SetChannelValues() Then Exit Sub
         ' Option Compare Text makes this comparison ignore case, so renaming "abc" to "ABC" does
         ' not reload the list. sSelectedName is also cleared whenever chkEnabled gets checked,
@@ -480,6 +495,7 @@ Public Class Channels
                 ' The Do loop above has no exit of its own. At end of file ReadLine returns
                 ' Nothing, Split throws, and this Catch is where the port's entry is added.
                 cmbAGWPort.Items.Add((i + 1) & ": " & sType & " Frequency:" & sFreq & " Port:" & sPort)
+                AGWSR.Close()
                 AGWSR = Nothing
             End Try
         Next
