@@ -24,8 +24,8 @@ Public Class Router
     End Sub
 
     Public Sub ProcessInProcessMessages()
-        ' The only catch is outside the loop. One exception, even from a single message, is logged
-        ' and stops polling for good.
+        ' An exception from one message is logged and the next message taken; its file stays for
+        ' the next pass. One from outside the message loop is logged and stops polling for good.
         Try
             Do While True
                 Dim InprocessFiles() As String = Directory.GetFiles(PaclinkInProcessPath)
@@ -36,61 +36,65 @@ Public Class Router
                     Dim Handler As New MIMEDecode
                     Dim DeliveredLocally As Boolean
                     For Each MessageFile As String In InprocessFiles
-                        DeliveredLocally = False
-                        'Read the message and get all addressees. The message is to the
-                        'site callsign and is local unless the To: address list includes
-                        'another callsign. In that case the file is written to the account
-                        'directory.
-                        Handler.Decode(MessageFile)
-                        Dim Addresses() As String
-                        Dim Address As String
-                        Dim MessageText As String
-                        Dim MessageLines() As String
-                        Dim Line As String
-                        Dim DeliveredToaccount As Boolean
+                        Try
+                            DeliveredLocally = False
+                            'Read the message and get all addressees. The message is to the
+                            'site callsign and is local unless the To: address list includes
+                            'another callsign. In that case the file is written to the account
+                            'directory.
+                            Handler.Decode(MessageFile)
+                            Dim Addresses() As String
+                            Dim Address As String
+                            Dim MessageText As String
+                            Dim MessageLines() As String
+                            Dim Line As String
+                            Dim DeliveredToaccount As Boolean
 
-                        ' Folded address lines ("," or ";" then CRLF and tab) are joined with ";" so a
-                        ' long To: or Cc: list becomes one line.
-                        MessageText = Handler.sHeader.Replace("," & vbCrLf & vbTab, ";").Replace(";" & vbCrLf & vbTab, ";")
-                        MessageLines = System.Text.RegularExpressions.Regex.Split(MessageText, vbCrLf)
-                        For Each Line In MessageLines
-                            If Line.StartsWith("To:") Then
-                                Line = Line.Substring(3)
-                                Line = Trim(Line).Replace(",", ";")
-                                Addresses = Line.Split(";"c)
-                                For Each Address In Addresses
-                                    If Address <> "" Then
-                                        ' Each matching account gets its own copy. Repeats
-                                        ' overwrite the same file.
-                                        DeliveredToaccount = DeliverMessage(MakeRadioAddress(ParseAddress(Address)), MessageFile)
-                                        If DeliveredToaccount Then DeliveredLocally = True
-                                    End If
-                                Next
-                            ElseIf Line.StartsWith("Cc:") Then
-                                Line = Line.Substring(3)
-                                Line = Trim(Line).Replace(",", ";")
-                                Addresses = Line.Split(";"c)
-                                For Each Address In Addresses
-                                    If Address <> "" Then
-                                        DeliveredToaccount = DeliverMessage(MakeRadioAddress(ParseAddress(Address)), MessageFile)
-                                        If DeliveredToaccount Then DeliveredLocally = True
-                                    End If
-                                Next
+                            ' Folded address lines ("," or ";" then CRLF and tab) are joined with ";" so a
+                            ' long To: or Cc: list becomes one line.
+                            MessageText = Handler.sHeader.Replace("," & vbCrLf & vbTab, ";").Replace(";" & vbCrLf & vbTab, ";")
+                            MessageLines = System.Text.RegularExpressions.Regex.Split(MessageText, vbCrLf)
+                            For Each Line In MessageLines
+                                If Line.StartsWith("To:") Then
+                                    Line = Line.Substring(3)
+                                    Line = Trim(Line).Replace(",", ";")
+                                    Addresses = Line.Split(";"c)
+                                    For Each Address In Addresses
+                                        If Address <> "" Then
+                                            ' Each matching account gets its own copy. Repeats
+                                            ' overwrite the same file.
+                                            DeliveredToaccount = DeliverMessage(MakeRadioAddress(ParseAddress(Address)), MessageFile)
+                                            If DeliveredToaccount Then DeliveredLocally = True
+                                        End If
+                                    Next
+                                ElseIf Line.StartsWith("Cc:") Then
+                                    Line = Line.Substring(3)
+                                    Line = Trim(Line).Replace(",", ";")
+                                    Addresses = Line.Split(";"c)
+                                    For Each Address In Addresses
+                                        If Address <> "" Then
+                                            DeliveredToaccount = DeliverMessage(MakeRadioAddress(ParseAddress(Address)), MessageFile)
+                                            If DeliveredToaccount Then DeliveredLocally = True
+                                        End If
+                                    Next
+                                End If
+                            Next
+                            If Not DeliveredLocally Then
+                                'A MIME message that was not delivered to a local account is delivered to the site callsign.
+                                If MessageFile.EndsWith(".mime") Then
+                                    ' DeliverMessage checks the account list, so this copy is made
+                                    ' only if the site callsign is itself a listed account.
+                                    DeliverMessage(SiteCallsign, MessageFile)
+                                End If
                             End If
-                        Next
-                        If Not DeliveredLocally Then
-                            'A MIME message that was not delivered to a local account is delivered to the site callsign.
-                            If MessageFile.EndsWith(".mime") Then
-                                ' DeliverMessage checks the account list, so this copy is made
-                                ' only if the site callsign is itself a listed account.
-                                DeliverMessage(SiteCallsign, MessageFile)
-                            End If
-                        End If
-                        ' The MID is recorded and the file deleted whether or not any copy was
-                        ' made.
-                        Dim MID As String = ExtractMid(MessageFile)
-                        MidsSeen.RecordReceivedMid(MID)
-                        File.Delete(MessageFile)
+                            ' The MID is recorded and the file deleted whether or not any copy was
+                            ' made; a failed copy throws, which leaves both for the next pass.
+                            Dim MID As String = ExtractMid(MessageFile)
+                            MidsSeen.RecordReceivedMid(MID)
+                            File.Delete(MessageFile)
+                        Catch ex As Exception
+                            ErrorLog.Write("ProcessInProcessMessages: " & ex.ToString)
+                        End Try
                     Next
                 End If
                 System.Threading.Thread.Sleep(10000)
@@ -120,7 +124,8 @@ Public Class Router
 
     Private Function DeliverMessage(ByVal sAddress As String, ByVal sFile As String) As Boolean
         ' This will deliver messages with correct callsign if is an account at this site.
-        ' Returns true if message is delivered successfully, otherwise returns false.
+        ' Returns true if message is delivered successfully, false if the address is no account here;
+        ' a failed copy throws.
         Dim AccountFolder As String
         Try
             If Accounts.IndexOf("|" & sAddress & "|") > -1 Then
@@ -134,9 +139,10 @@ Public Class Router
             End If
             DeliverMessage = False
         Catch ex As Exception
-            ' After an exception the error is logged and the function returns False.
+            ' After an exception the error is logged and shown, and passed on to the caller.
             ErrorLog.Write("AGW" & Application.ProductVersion & " [26] " & ex.ToString)
             MsgBox("[DeliverMessage] " & Err.Description)
+            Throw
         End Try
     End Function
 

@@ -203,6 +203,21 @@ Public Class SessionTests
         Dim sMids As String = File.ReadAllText(PaclinkLogsPath & "Mids.log")
         Assert.Contains(sBoth & " ", sMids)
         Assert.Contains(sNone & " ", sMids)
+
+        ' A copy that fails (the account's folder is missing) leaves the file and its MID unrecorded,
+        ' and the router polls on: the next pass tries it again.
+        Dim sLost As String = WriteMime(PaclinkInProcessPath, "<N0DEF@winlink.org>")
+        Directory.Move(PaclinkAccountsPath & "N0DEF_Account", PaclinkAccountsPath & "N0DEF_Away")
+        Try
+            Using mb As New MessageBoxAnswerer("OK")
+                Route(Function() mb.Texts.Count >= 2)
+            End Using
+        Finally
+            Directory.Move(PaclinkAccountsPath & "N0DEF_Away", PaclinkAccountsPath & "N0DEF_Account")
+        End Try
+        Assert.True(File.Exists(PaclinkInProcessPath & sLost & ".mime"))
+        Assert.False(MidsSeen.IsExistingMid(sLost))
+        File.Delete(PaclinkInProcessPath & sLost & ".mime")
     End Sub
 
 End Class
