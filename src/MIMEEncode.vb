@@ -219,7 +219,7 @@ Public Class MIMEEncode
                     scratchAttachment = CType(attachments(I - 1), Attachment)
                     Mime1.PartFilename(I) = scratchAttachment.Filename
                     Mime1.PartEncoding(I) = nMPBASE64MIME
-                    Mime1.PartContentType(I) = "attachment"
+                    Mime1.PartContentType(I) = "application/octet-stream"
                     Mime1.PartContentTypeAttr(I) = "name=""" & scratchAttachment.Filename & """"
                     Mime1.PartContentDisposition(I) = "attachment"
                     Mime1.PartContentDispositionAttr(I) = "filename=""" & scratchAttachment.Filename & """"
@@ -234,9 +234,8 @@ Public Class MIMEEncode
 
             Mime1.EncodeToFile()
             ' The library returns the multipart headers in MessageHeaders rather than in the file,
-            ' so they are appended to the header built from the Hdr properties before it is
-            ' prepended.
-            sHeader &= Mime1.MessageHeaders
+            ' so AddHeaderToFile puts them after the header built from the Hdr properties, leaving
+            ' that header as it was for a later Encode.
             AddHeaderToFile()
 
 
@@ -251,12 +250,12 @@ Public Class MIMEEncode
     End Function
 
     Private Sub AddHeaderToFile()
-        'Adds the RFC822-formatted message header to the file Mime1 has written.
+        'Adds the RFC822-formatted message header and the MIME headers to the file Mime1 has written.
         Dim I As StreamReader = New StreamReader(sMIMEFileName)
         Dim sData As String = I.ReadToEnd()
         ' The extra line break gives the blank line that ends the header, since every header line
         ' already ends in CRLF.
-        sData = sHeader & vbCrLf & sData
+        sData = sHeader & Mime1.MessageHeaders & vbCrLf & sData
         I.Close()
         I = Nothing
         Kill(sMIMEFileName)
@@ -269,9 +268,10 @@ Public Class MIMEEncode
     Private Sub MakePlainTextMessage()
         Dim sHeader2 As String
         sHeader2 = sHeader & "MIME-Version: 1.0" & vbCrLf
-        sHeader2 &= "Content-Type: text/plain; charset = ""iso-8859-1""" & vbCrLf
+        ' StreamWriter writes UTF-8, so that is the charset named.
+        sHeader2 &= "Content-Type: text/plain; charset = ""utf-8""" & vbCrLf
         ' The second CRLF is the blank line between header and body.
-        sHeader2 &= "Content-Transfer-Encoding: 7bit" & vbCrLf & vbCrLf
+        sHeader2 &= "Content-Transfer-Encoding: 8bit" & vbCrLf & vbCrLf
         sHeader2 &= sMsgBody
         Dim I As StreamWriter = New StreamWriter(sMIMEFileName)
         I.Write(sHeader2)
@@ -298,7 +298,7 @@ Public Class MIMEEncode
             nStart = nEnd + 1
             nEnd = nStart - 1 + ParseHeader(Mid(sField, nStart, 72))
         Loop
-        If nStart < sField.Length Then FoldField &= Mid(sField, nStart).Trim
+        If nStart <= sField.Length Then FoldField &= Mid(sField, nStart).Trim
 
 
     End Function

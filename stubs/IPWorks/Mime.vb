@@ -197,7 +197,7 @@ Namespace nsoftware.IPWorks
         Public Sub EncodeToFile()
             Dim multi As New Multipart("mixed")
             For Each p As PartData In Parts
-                ' A type without a subtype (MIMEEncode gives "attachment") is sent as octet-stream.
+                ' A type without a subtype is sent as octet-stream.
                 Dim sType As String = If(p.ContentType.Contains("/"), p.ContentType, "application/octet-stream")
                 Dim part As New MimePart(ContentType.Parse(sType & If(p.ContentTypeAttr <> "", "; " & p.ContentTypeAttr, "")))
                 If p.Disposition <> "" Then

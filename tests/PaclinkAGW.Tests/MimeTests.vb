@@ -195,7 +195,14 @@ Public Class MimeTests
             Dim sNotes As String = String.Concat(EM.Attachments.Cast(Of Object).Select(Function(a) _
                 vbCrLf & "[Attached file: " & a.FileName & "   Size: " & Str(a.FileImage.Length) & "]"))
             Assert.Equal(EM.Body & sNotes, back.Body)
+            ' Read in the charset that the file names, as a mail program reads it.
+            Assert.Contains(EM.Body.Replace(vbCr, ""), MimeKit.MimeMessage.Load(sFile).TextBody.Replace(vbCr, ""))
         Next
+        ' Encoding twice with the same header writes its MIME lines once.
+        Dim m As New MIMEEncode With {.MIMEFileName = sFolder & "twice.mime", .HdrFrom = "<N0DEF@winlink.org>", .MsgBody = "x"}
+        m.AddAttachment("a.txt", Latin1.GetBytes("a"))
+        Assert.True(m.Encode And m.Encode)
+        Assert.Equal(2, Split(File.ReadAllText(sFolder & "twice.mime"), "MIME-Version").Length)
     End Sub
 
 End Class
