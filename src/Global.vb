@@ -92,17 +92,20 @@ Public Module [Global]
                 ' into an array.
                 Dim charSeparators() As Char = New Char() {"/"c}
                 ' For "M/D/YYYY hh:mm" the parts are month, day and "YYYY hh:mm", and the result
-                ' is "YYYY/M/D hh:mm".
+                ' is "YYYY/M/D hh:mm"; a trailing AM or PM is turned into the 24-hour form.
                 parts = delimitedInput.Split(charSeparators)
                 ' A first field above 12 falls through and returns the trimmed input unchanged; a
                 ' non-numeric one throws into the Catch.
-                If CLng(parts(0)) <= 12 Then 'Probably a date number without AM/PM designation. If not, return the original date string
+                If CLng(parts(0)) <= 12 Then 'Probably a month number. If not, return the original date string
                     '1st dimension  is month, 2nd is day and 3rd is year and possibly time after the year
                     charSeparators(0) = " "c
                     timeparts = (CStr(parts(2))).Split(charSeparators)  'check for time entry
                     ' With no time part the second element is Nothing, which concatenates as
                     ' empty, and Trim drops the trailing space.
                     If UBound(timeparts) = 0 Then ReDim Preserve timeparts(1)
+                    ' "2:30:15 PM" gives "14:30:15", "12:05 AM" gives "0:05".
+                    If UBound(timeparts) = 2 Then timeparts(1) = CStr(CInt(timeparts(1).Split(":"c)(0)) Mod 12 _
+                        + If(timeparts(2) = "PM", 12, 0)) & timeparts(1).Substring(timeparts(1).IndexOf(":"))
                     Return Trim(timeparts(0) & "/" & parts(0) & "/" & parts(1) & " " & timeparts(1))
                 End If
             Catch

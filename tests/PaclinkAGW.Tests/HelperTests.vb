@@ -34,6 +34,8 @@ Public Class HelperTests
         ' A bad month gives the current time, not an exception.
         Assert.True(Math.Abs((RFC822DateToDate("12 Foo 2024 10:00:00 Z") - Date.UtcNow).TotalMinutes) < 1)
         Assert.Equal("2024/3/12 10:00", ReformatDate(" 3/12/2024 10:00 "))
+        Assert.Equal("2024/3/12 14:30:15", ReformatDate("3/12/2024 2:30:15 PM"))
+        Assert.Equal("2024/3/12 0:05:00", ReformatDate("3/12/2024 12:05:00 AM"))
         Assert.Equal("2024/3/12", Utilities.ReformatDate("3/12/2024"))
         Assert.Equal("not a date", ReformatDate("not a date"))
     End Sub
