@@ -311,7 +311,7 @@ Public Class EMessage
         m = ProposalHeader.IndexOf("<")
         If m > 0 Then
             If k > 0 Then
-                sArray(2) = MakeInternetAddress(ProposalHeader.Substring(m + 1, k - m).Trim) 'To
+                sArray(2) = MakeInternetAddress(ProposalHeader.Substring(m + 1, k - m - 1).Trim) 'To
             Else
                 sArray(2) = MakeInternetAddress(ProposalHeader.Substring(m + 1).Trim) 'To
             End If
@@ -546,13 +546,13 @@ Public Class EMessage
             Catch
             End Try
             .HdrCc = sCcVal
-            .HdrSubject = Subject
             If Subject = "" Then Subject = "---"
+            .HdrSubject = Subject
             If MessageDate.CompareTo(CDate("2002/01/01")) <= 0 Then MessageDate = DateTime.UtcNow
             .HdrUTCDate = MessageDate
             ReformatBody()
-            .MsgBody = Body
             If Body = "" Then Body = "---"
+            .MsgBody = Body
 
             For Each attachment As MessageAttachment In Attachments
                 .AddAttachment(attachment.FileName, attachment.FileImage)
@@ -696,6 +696,8 @@ FindTempFiles:
         Try
             outfile.Write(binCompressed)
         Catch
+            outfile.Close()
+            File.Delete(sFileToExpand)
             Return False
         End Try
         outfile.Close()
@@ -727,6 +729,10 @@ FindTempFiles:
                 ReDim binUncompressed(filestream.Length - 1)
                 binUncompressed = infile.ReadBytes(filestream.Length)
             Catch e As Exception
+                If infile IsNot Nothing Then infile.Close()
+                filestream.Close()
+                File.Delete(sFileToExpand)
+                File.Delete(sTemp)
                 infile = Nothing
                 filestream = Nothing
                 ErrorLog.Write("Protocls [721] " & e.ToString)
@@ -777,6 +783,8 @@ FindTempFiles:
         Try
             outfile.Write(binUncompressed)
         Catch
+            outfile.Close()
+            File.Delete(sUnCompressedFile)
             Return False
         End Try
         outfile.Close()

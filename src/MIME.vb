@@ -225,6 +225,7 @@ Public Class MIME
             Loop Until lcrlof
         Catch e As IOException
             ErrorLog.Write("Protocls [5002] " & e.ToString)
+            sr.Close()
             Exit Function
         End Try
         lrcof = InStr(sExtractedHeader.ToLower, vbCrLf & "content-type:")
@@ -282,9 +283,9 @@ Public Class MIME
                         sDecodedFileName = Mid(sExtractedHeader, lbi, [let])
                     ElseIf InStr(cf, sExtractedHeader.ToLower, "uuencode") Then
                         ReadHeader = 5
-                        lbi = InStr(ltof, sExtractedHeader, "name=") + 6
-                        '   Base64 attachments are quoted. uuencoded are not
-                        [let] = InStr(lbi, sExtractedHeader, """") - (lbi + 1)
+                        lbi = InStr(ltof, sExtractedHeader, "name=") + 5
+                        '   Base64 attachments are quoted. uuencoded are not, so the name runs to the line's end
+                        [let] = InStr(lbi, sExtractedHeader, vbCrLf) - lbi
                         sDecodedFileName = Mid(sExtractedHeader, lbi, [let])
                     End If
                 End If
@@ -373,6 +374,7 @@ Public Class MIME
             Return TextOnly.ToString()
         Catch ex As Exception
             ErrorLog.Write("Error In HTMLToText: " & ex.ToString)
+            IO.File.Delete(sInputFilename)
             Return TextOnly.ToString()
         End Try
     End Function
