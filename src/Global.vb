@@ -104,7 +104,7 @@ Public Module [Global]
                     ' empty, and Trim drops the trailing space.
                     If UBound(timeparts) = 0 Then ReDim Preserve timeparts(1)
                     ' "2:30:15 PM" gives "14:30:15", "12:05 AM" gives "0:05".
-                    If UBound(timeparts) = 2 Then timeparts(1) = CStr(CInt(timeparts(1).Split(":"c)(0)) Mod 12 _
+                    If UBound(timeparts) = 2 AndAlso (timeparts(2) = "AM" Or timeparts(2) = "PM") Then timeparts(1) = CStr(CInt(timeparts(1).Split(":"c)(0)) Mod 12 _
                         + If(timeparts(2) = "PM", 12, 0)) & timeparts(1).Substring(timeparts(1).IndexOf(":"))
                     Return Trim(timeparts(0) & "/" & parts(0) & "/" & parts(1) & " " & timeparts(1))
                 End If

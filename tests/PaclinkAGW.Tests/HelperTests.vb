@@ -37,6 +37,7 @@ Public Class HelperTests
         Assert.Equal("2024/3/12 14:30:15", ReformatDate("3/12/2024 2:30:15 PM"))
         Assert.Equal("2024/3/12 0:05:00", ReformatDate("3/12/2024 12:05:00 AM"))
         Assert.Equal("2024/3/12", Utilities.ReformatDate("3/12/2024"))
+        Assert.Equal("2024/3/12 14:30", Utilities.ReformatDate("3/12/2024 2:30 PM"))
         Assert.Equal("not a date", ReformatDate("not a date"))
     End Sub
 
