@@ -78,6 +78,11 @@ Public Module [Global]
         Next
         Return sbdMid.ToString
     End Function
+    ''' <summary>A time with its AM or PM designator in the 24-hour form: "2:30:15", "PM" gives
+    ''' "14:30:15"; "12:05", "AM" gives "0:05".</summary>
+    Public Function To24Hour(ByVal sTime As String, ByVal sDesignator As String) As String
+        Return CStr(CInt(sTime.Split(":"c)(0)) Mod 12 + If(sDesignator = "PM", 12, 0)) & sTime.Substring(sTime.IndexOf(":"))
+    End Function
     '***************************************************************
     '***** Re-format date into MILITARY format for FBB compatibility *****
     '***************************************************************
@@ -103,9 +108,7 @@ Public Module [Global]
                     ' With no time part the second element is Nothing, which concatenates as
                     ' empty, and Trim drops the trailing space.
                     If UBound(timeparts) = 0 Then ReDim Preserve timeparts(1)
-                    ' "2:30:15 PM" gives "14:30:15", "12:05 AM" gives "0:05".
-                    If UBound(timeparts) = 2 AndAlso (timeparts(2) = "AM" Or timeparts(2) = "PM") Then timeparts(1) = CStr(CInt(timeparts(1).Split(":"c)(0)) Mod 12 _
-                        + If(timeparts(2) = "PM", 12, 0)) & timeparts(1).Substring(timeparts(1).IndexOf(":"))
+                    If UBound(timeparts) = 2 AndAlso (timeparts(2) = "AM" Or timeparts(2) = "PM") Then timeparts(1) = To24Hour(timeparts(1), timeparts(2))
                     Return Trim(timeparts(0) & "/" & parts(0) & "/" & parts(1) & " " & timeparts(1))
                 End If
             Catch

@@ -77,9 +77,8 @@ Public Class Utilities
                     ' With no time part, an empty slot is added and Trim removes the trailing
                     ' space.
                     If UBound(sb) = 0 Then ReDim Preserve sb(1)
-                    ' A trailing AM or PM is turned into the 24-hour form: "2:30 PM" gives "14:30".
-                    If UBound(sb) = 2 AndAlso (sb(2) = "AM" Or sb(2) = "PM") Then sb(1) = CStr(CInt(sb(1).Split(":"c)(0)) Mod 12 _
-                        + If(sb(2) = "PM", 12, 0)) & sb(1).Substring(sb(1).IndexOf(":"))
+                    ' A trailing AM or PM is turned into the 24-hour form.
+                    If UBound(sb) = 2 AndAlso (sb(2) = "AM" Or sb(2) = "PM") Then sb(1) = To24Hour(sb(1), sb(2))
 
                     Return Trim(sb(0) & "/" & sa(0) & "/" & sa(1) & " " & sb(1))
 
