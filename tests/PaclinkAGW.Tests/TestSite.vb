@@ -28,9 +28,19 @@ Public Module TestSite
             PaclinkAccountsPath = sData & "Accounts\"
             PaclinkChannelsPath = sData & "Channels\"
             MidsSeen.LogsPath = PaclinkLogsPath
+            AddHandler AppDomain.CurrentDomain.DomainUnload, AddressOf WaitForRegistryWrites
         End If
         Return sData
     End Function
+
+    ''' <summary>
+    ''' Mono writes a changed registry key to disk 3 s later, on a timer. When the runner unloads the
+    ''' tests' domain while those timers fire, the aborted timer thread ends with an unhandled
+    ''' exception and the runner hangs; so the unload first waits for them.
+    ''' </summary>
+    Private Sub WaitForRegistryWrites(ByVal sender As Object, ByVal e As EventArgs)
+        Threading.Thread.Sleep(3500)
+    End Sub
 
     ''' <summary>
     ''' The main window, created but not shown, as the channels' display.
