@@ -11,7 +11,7 @@ Imports System.Text
 ''' registry key.
 ''' </summary>
 Public Class rg
-    Const Paclink As String = "SOFTWARE\\Paclink\\"
+    Const Paclink As String = "SOFTWARE\Paclink\"
 
 
     'Retreive fields from local machine Paclink registry.
@@ -113,11 +113,9 @@ Public Class rg
         Dim V As String
         Dim H As String
         Dim KeyValue As String
-        Dim KeyName As String
         Dim pkey As RegistryKey
         Dim sINIPath As String
         Dim INIWriter As StreamWriter
-        Dim vKey As String
         Dim SubKeys() As String
 
         'First, make sure the INI file can be written.
@@ -155,18 +153,16 @@ Public Class rg
         For Each H In SubKeys
             INIWriter.WriteLine(H)
             'Open subkey by name.
-            vKey = H
-            Dim skey As RegistryKey = pkey.OpenSubKey(vKey)
+            Dim skey As RegistryKey = pkey.OpenSubKey(H)
             'SKey is now a subkey of Paclink or one of its offspring.
             'Use GetValueNames to get the names of all values in SKey
             For Each V In skey.GetValueNames
                 ' Numeric values are written as text, and import stores them back as strings, so
                 ' the value type does not round-trip.
                 KeyValue = CType(skey.GetValue(V), String)
-                KeyName = V
                 ' Import splits at the first ";", so a value may contain ";" but a value name may
                 ' not.
-                INIWriter.WriteLine(vbTab & KeyName & ";" & KeyValue)
+                INIWriter.WriteLine(vbTab & V & ";" & KeyValue)
             Next
             skey.Close()
         Next
@@ -200,7 +196,6 @@ Public Class rg
         End If
         If MsgBox(("This will replace your Paclink registry settings with the new settings" & ControlChars.CrLf & " contained in file: " & sINIFilename & ". Your existing settings will" & ControlChars.CrLf & _
               "be saved to backup file: " & sINIPath & "PaclinkINI.bak" & "   Do you wish to continue?"), MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
-            ExportRegistry2INI(sINIPath & "PaclinkINI.bak")
             ExportRegistry2INI(sINIPath & "PaclinkINI.bak")
 
             Try

@@ -1,6 +1,6 @@
 ' Stand-in for the companion post-office program, written for this project; it is not that program.
 ' With arguments "<site callsign> <data folder> [<account callsign> ...]" it writes the site settings
-' that Paclink AGW reads (under SOFTWARE\\Paclink\\Properties Common, as rg keeps them) and makes the
+' that Paclink AGW reads (under SOFTWARE\Paclink\Properties Common, as rg keeps them) and makes the
 ' data folders. Started with no arguments, as Paclink AGW starts it, it does nothing and exits.
 Imports Microsoft.Win32
 Imports System.IO
@@ -19,7 +19,7 @@ Module Postoffice
             sAccounts &= args(i).ToUpper & "|"
             Directory.CreateDirectory(Path.Combine(sData, "Accounts", args(i).ToUpper & "_Account"))
         Next
-        Dim pkey As RegistryKey = Registry.LocalMachine.CreateSubKey("SOFTWARE\\Paclink\\Properties Common")
+        Dim pkey As RegistryKey = Registry.LocalMachine.CreateSubKey("SOFTWARE\Paclink\Properties Common")
         pkey.SetValue("Site Callsign", args(0).ToUpper)
         pkey.SetValue("Directories", sData)
         pkey.SetValue("Account Names", sAccounts)

@@ -52,7 +52,7 @@ Public Class LogAndSettingsTests
     ''' </summary>
     Private Sub FlushSettings()
         For Each sKey As String In {"Properties", "Test Export"}
-            Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\\Paclink\\" & sKey).Flush()
+            Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Paclink\" & sKey).Flush()
         Next
     End Sub
 
