@@ -105,7 +105,7 @@ Public Class Channels
         ' Run an IPinfo request to get the IP addresses use for IP connections. A
         ' problem with multi-homed hosts was reported in Feb 2009.
         Dim ipreq As Integer
-        ' The addresses reach cboIPConnection through Ipinfo_OnRequestComplete1, not through this
+        ' The addresses reach cboIPConnection through Ipinfo_OnRequestComplete, not through this
         ' method.
         Ipinfo.HostName = Ipinfo.LocalHost
         ipreq = Ipinfo.RequestId
@@ -688,7 +688,7 @@ Public Class Channels
         End If
     End Sub
 
-    Private Sub Ipinfo_OnRequestComplete1(ByVal sender As Object, ByVal e As nsoftware.IPWorks.IpinfoRequestCompleteEventArgs) Handles Ipinfo.OnRequestComplete
+    Private Sub Ipinfo_OnRequestComplete(ByVal sender As Object, ByVal e As nsoftware.IPWorks.IpinfoRequestCompleteEventArgs) Handles Ipinfo.OnRequestComplete
         Dim i As Integer
         ' Only a zero status code fills the list. "localhost" is always item 0 and is selected,
         ' followed by the host address and each space-separated other address.

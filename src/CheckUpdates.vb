@@ -40,7 +40,7 @@ Public Class CheckUpdates
             End If
             Me.Text = "Checking for " & strAsmName & " updates"
             With Ftp1
-                .Action = CType(0, FtpActions)
+                .Action = FtpActions.ftpIdle
                 .Passive = True
                 .Timeout = 30
                 .RemotePort = 18055
@@ -53,10 +53,10 @@ Public Class CheckUpdates
                 lblStatus.Text = "Downloading version data from: " & vbCr & "ftp://" & .RemoteHost & strRemotePath
                 Me.Show()
                 Application.DoEvents()
-                .Action = CType(2, FtpActions)
+                .Action = FtpActions.ftpLogon
                 .DoEvents()
                 .RemotePath = strRemotePath
-                .Action = CType(4, FtpActions)
+                .Action = FtpActions.ftpDownload
                 While blnDownloadComplete = False
                     .DoEvents()
                 End While

@@ -70,7 +70,7 @@ Public Class IPWorksTCPClient
 
         If bConnected Then
             AppendBuffer(bytOutboundBuffer, bin)
-            On Error GoTo L0
+            On Error GoTo SendFailed
             IPWtcp.DataToSendB = bytOutboundBuffer
         End If
         bytOutboundBuffer = New Byte() {}
@@ -79,7 +79,7 @@ Public Class IPWorksTCPClient
 ' On error 25036 the bytes already sent are cut off the front and the assignment is tried again.
 ' Any other error raises LinkFailed and keeps the unsent bytes, which then go ahead of the next
 ' call's data.
-L0:
+SendFailed:
         If Err.Number = 25036 Then
             ' Impose "blocking mode". It is assumed that the socket physically is capable of
             ' transmitting all the data.
@@ -158,7 +158,7 @@ L0:
 
 #Region " Private IPworks Events "
 
-    Private Sub IPWtcp_OnConnected1(ByVal sender As Object, ByVal e As nsoftware.IPWorks.IpportConnectedEventArgs) Handles IPWtcp.OnConnected
+    Private Sub IPWtcp_OnConnected(ByVal sender As Object, ByVal e As nsoftware.IPWorks.IpportConnectedEventArgs) Handles IPWtcp.OnConnected
         bConnected = True
         RaiseEvent Connected()
     End Sub
@@ -166,16 +166,16 @@ L0:
     ''' <summary>
     ''' Leaves bConnected set; only OnDisconnected clears it.
     ''' </summary>
-    Private Sub IPWtcp_OnError1(ByVal sender As Object, ByVal e As nsoftware.IPWorks.IpportErrorEventArgs) Handles IPWtcp.OnError
+    Private Sub IPWtcp_OnError(ByVal sender As Object, ByVal e As nsoftware.IPWorks.IpportErrorEventArgs) Handles IPWtcp.OnError
         RaiseEvent LinkFailed()
     End Sub
 
-    Private Sub IPWtcp_OnDisconnected1(ByVal sender As Object, ByVal e As nsoftware.IPWorks.IpportDisconnectedEventArgs) Handles IPWtcp.OnDisconnected
+    Private Sub IPWtcp_OnDisconnected(ByVal sender As Object, ByVal e As nsoftware.IPWorks.IpportDisconnectedEventArgs) Handles IPWtcp.OnDisconnected
         bConnected = False
         RaiseEvent Disconnected()
     End Sub
 
-    Private Sub IPWtcp_OnDataIn1(ByVal sender As Object, ByVal e As nsoftware.IPWorks.IpportDataInEventArgs) Handles IPWtcp.OnDataIn
+    Private Sub IPWtcp_OnDataIn(ByVal sender As Object, ByVal e As nsoftware.IPWorks.IpportDataInEventArgs) Handles IPWtcp.OnDataIn
         PendingInbound.Add(e.TextB)
         RaiseEvent DataIn()
     End Sub

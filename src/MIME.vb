@@ -410,7 +410,7 @@ Public Class MIME
     End Function
 
 
-    Private Sub Mime1_OnProgress_1(ByVal sender As Object, ByVal e As nsoftware.IPWorks.MimeProgressEventArgs)
+    Private Sub Mime1_OnProgress(ByVal sender As Object, ByVal e As nsoftware.IPWorks.MimeProgressEventArgs)
 
     End Sub
 
