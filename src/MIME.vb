@@ -206,8 +206,8 @@ Public Class MIME
     ''' </summary>
     Private Function ReadHeader(ByVal sTempFileName As String, ByRef sExtractedHeader As String, _
         ByRef sDecodedFileName As String, ByRef sBody As String) As Long
-        Dim lcrlof As Integer, lrcof As Integer
-        Dim ltof, cf, lbi, [let] As Integer
+        Dim nHeaderEnd As Integer, nContentType As Integer
+        Dim nType, nField, nNameStart, nNameLength As Integer
 
         ReadHeader = -1
 
@@ -221,29 +221,29 @@ Public Class MIME
             ' the CRLF CRLF that ends the loop.
             Do
                 sExtractedHeader = sExtractedHeader + sr.ReadLine() + vbCrLf
-                lcrlof = InStr(sExtractedHeader, vbCrLf & vbCrLf)
-            Loop Until lcrlof
+                nHeaderEnd = InStr(sExtractedHeader, vbCrLf & vbCrLf)
+            Loop Until nHeaderEnd
         Catch e As IOException
             ErrorLog.Write("Protocls [5002] " & e.ToString)
             sr.Close()
             Exit Function
         End Try
-        lrcof = InStr(sExtractedHeader.ToLower, vbCrLf & "content-type:")
+        nContentType = InStr(sExtractedHeader.ToLower, vbCrLf & "content-type:")
         ' With Option Compare Text, InStr here is case-insensitive. Either marker after
         ' Content-Type is taken as multipart.
-        If (lrcof <> 0) AndAlso ((InStr(lrcof, sExtractedHeader.ToLower, "boundary=") <> 0) _
-            Or (InStr(lrcof, sExtractedHeader.ToLower, "multipart/") <> 0)) Then
+        If (nContentType <> 0) AndAlso ((InStr(nContentType, sExtractedHeader.ToLower, "boundary=") <> 0) _
+            Or (InStr(nContentType, sExtractedHeader.ToLower, "multipart/") <> 0)) Then
             '   A boundary statement signifies a multipart message
             '   A "multipart/" statement works in the absence of the statement
             '   If there is a space before the "=", Paclink can't handle it.
-            cf = InStr(lrcof, sExtractedHeader.ToLower, "boundary = ")
-            ' "boundary = " is 11 characters, so Mid from cf + 11 turns boundary = "x" into
+            nField = InStr(nContentType, sExtractedHeader.ToLower, "boundary = ")
+            ' "boundary = " is 11 characters, so Mid from nField + 11 turns boundary = "x" into
             ' boundary="x". The file is rewritten because Mime1 decodes from the file, not from
             ' this string.
-            If cf Then
+            If nField Then
                 '   Remove the spaces around the "=" of the boundary statement.
-                sExtractedHeader = Mid(sExtractedHeader, 1, cf - 1) & "boundary=" _
-                    & Mid(sExtractedHeader, cf + 11)
+                sExtractedHeader = Mid(sExtractedHeader, 1, nField - 1) & "boundary=" _
+                    & Mid(sExtractedHeader, nField + 11)
                 sBody = sExtractedHeader & sr.ReadToEnd()
                 ' The reader must be closed before the StreamWriter reopens the same file.
                 sr.Close()
@@ -260,33 +260,33 @@ Public Class MIME
             ReadHeader = 1
             '   We assume utf-8/base64 attachment.  Kludge for a message with both
             '   base-64 and plain text parts but no boundary
-            ltof = InStr(sExtractedHeader.ToLower, vbCrLf & "content-type:")
-            cf = InStr(sExtractedHeader.ToLower, vbCrLf & "content-transfer-encoding:")
-            If ltof Then
-                If InStr(ltof, sExtractedHeader.ToLower, "text/plain") Then
-                    If cf Then
-                        If InStr(cf, sExtractedHeader.ToLower, "quoted-printable") Then
+            nType = InStr(sExtractedHeader.ToLower, vbCrLf & "content-type:")
+            nField = InStr(sExtractedHeader.ToLower, vbCrLf & "content-transfer-encoding:")
+            If nType Then
+                If InStr(nType, sExtractedHeader.ToLower, "text/plain") Then
+                    If nField Then
+                        If InStr(nField, sExtractedHeader.ToLower, "quoted-printable") Then
                             ReadHeader = 2
-                        ElseIf InStr(cf, sExtractedHeader.ToLower, "base64") Then
+                        ElseIf InStr(nField, sExtractedHeader.ToLower, "base64") Then
                             ReadHeader = 6
                         End If
                     End If
-                ElseIf InStr(ltof, sExtractedHeader.ToLower, "text/html") Then
+                ElseIf InStr(nType, sExtractedHeader.ToLower, "text/html") Then
                     ReadHeader = 3
-                ElseIf cf > 0 Then
-                    If InStr(cf, sExtractedHeader.ToLower, "base64") Then
+                ElseIf nField > 0 Then
+                    If InStr(nField, sExtractedHeader.ToLower, "base64") Then
                         ReadHeader = 4
                         '   Get the file name of the attachment by finding the "name=" statement
-                        lbi = InStr(ltof, sExtractedHeader, "name=") + 6
+                        nNameStart = InStr(nType, sExtractedHeader, "name=") + 6
                         '   Base64 attachments are quoted. uuencoded are not
-                        [let] = InStr(lbi, sExtractedHeader, """") - lbi
-                        sDecodedFileName = Mid(sExtractedHeader, lbi, [let])
-                    ElseIf InStr(cf, sExtractedHeader.ToLower, "uuencode") Then
+                        nNameLength = InStr(nNameStart, sExtractedHeader, """") - nNameStart
+                        sDecodedFileName = Mid(sExtractedHeader, nNameStart, nNameLength)
+                    ElseIf InStr(nField, sExtractedHeader.ToLower, "uuencode") Then
                         ReadHeader = 5
-                        lbi = InStr(ltof, sExtractedHeader, "name=") + 5
+                        nNameStart = InStr(nType, sExtractedHeader, "name=") + 5
                         '   Base64 attachments are quoted. uuencoded are not, so the name runs to the line's end
-                        [let] = InStr(lbi, sExtractedHeader, vbCrLf) - lbi
-                        sDecodedFileName = Mid(sExtractedHeader, lbi, [let])
+                        nNameLength = InStr(nNameStart, sExtractedHeader, vbCrLf) - nNameStart
+                        sDecodedFileName = Mid(sExtractedHeader, nNameStart, nNameLength)
                     End If
                 End If
             End If
@@ -316,7 +316,7 @@ Public Class MIME
     ''' </summary>
     Private Function HTMLToText(ByVal strBody As String) As String
         Dim TextOnly As New StringBuilder
-        Dim AppTitle As String = "", AppURL As String
+        Dim AppTitle As String = ""
         Dim result As Integer
 
 
@@ -345,11 +345,10 @@ Public Class MIME
             CONVERTER_SetPolicyValue_Ptr(iConvHandle, "Remove all horizontal rules and lines", "Yes", result)
 
             'Set policy to convert result as text only
-            Dim iConvType As Integer = CT_CONVERT_TO_TEXT   'Convert To Text
             result = 0
 
             ' SDK call to convert file
-            CONVERTER_DoFileConvert_Ptr(iConvHandle, iConvType, sInputFilename, sOutputFileName, result)
+            CONVERTER_DoFileConvert_Ptr(iConvHandle, CT_CONVERT_TO_TEXT, sInputFilename, sOutputFileName, result)
 
             ' SDK call to free Converter Handle at the end of processing no longer
             ' needed or failure to do so may result in memory leak
@@ -394,12 +393,12 @@ Public Class MIME
             Dim phdr As String = Mime1.PartHeaders(nPartCount)
             Dim nPos As Integer = InStr(phdr, "name=""")
             If nPos Then
-                Dim phdr1 As String = Mid(phdr, nPos + 6)
-                If InStr(phdr1, """") Then
-                    phdr1 = Trim(Mid(phdr1, 1, InStr(phdr1, """") - 1))
+                Dim sName As String = Mid(phdr, nPos + 6)
+                If InStr(sName, """") Then
+                    sName = Trim(Mid(sName, 1, InStr(sName, """") - 1))
                     ' Now there might be a problem if the file name is over-long
-                    If Len(phdr1) <= 64 Then
-                        sFileName = phdr1
+                    If Len(sName) <= 64 Then
+                        sFileName = sName
                     End If
                 End If
             End If

@@ -251,32 +251,32 @@ Public Class MIMEEncode
 
     Private Sub AddHeaderToFile()
         'Adds the RFC822-formatted message header and the MIME headers to the file Mime1 has written.
-        Dim I As StreamReader = New StreamReader(sMIMEFileName)
-        Dim sData As String = I.ReadToEnd()
+        Dim sr As StreamReader = New StreamReader(sMIMEFileName)
+        Dim sData As String = sr.ReadToEnd()
         ' The extra line break gives the blank line that ends the header, since every header line
         ' already ends in CRLF.
         sData = sHeader & Mime1.MessageHeaders & vbCrLf & sData
-        I.Close()
-        I = Nothing
+        sr.Close()
+        sr = Nothing
         Kill(sMIMEFileName)
-        Dim J As StreamWriter = New StreamWriter(sMIMEFileName)
-        J.Write(sData)
-        J.Close()
-        J = Nothing
+        Dim sw As StreamWriter = New StreamWriter(sMIMEFileName)
+        sw.Write(sData)
+        sw.Close()
+        sw = Nothing
     End Sub
 
     Private Sub MakePlainTextMessage()
-        Dim sHeader2 As String
-        sHeader2 = sHeader & "MIME-Version: 1.0" & vbCrLf
+        Dim sMessage As String
+        sMessage = sHeader & "MIME-Version: 1.0" & vbCrLf
         ' StreamWriter writes UTF-8, so that is the charset named.
-        sHeader2 &= "Content-Type: text/plain; charset = ""utf-8""" & vbCrLf
+        sMessage &= "Content-Type: text/plain; charset = ""utf-8""" & vbCrLf
         ' The second CRLF is the blank line between header and body.
-        sHeader2 &= "Content-Transfer-Encoding: 8bit" & vbCrLf & vbCrLf
-        sHeader2 &= sMsgBody
-        Dim I As StreamWriter = New StreamWriter(sMIMEFileName)
-        I.Write(sHeader2)
-        I.Close()
-        I = Nothing
+        sMessage &= "Content-Transfer-Encoding: 8bit" & vbCrLf & vbCrLf
+        sMessage &= sMsgBody
+        Dim sw As StreamWriter = New StreamWriter(sMIMEFileName)
+        sw.Write(sMessage)
+        sw.Close()
+        sw = Nothing
 
     End Sub
 
