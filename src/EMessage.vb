@@ -500,8 +500,7 @@ Public Class EMessage
                         Dim fa As New MessageAttachment
                         fa.FileName = mime.AttachmentFileName(i)
                         fa.FileImage = mime.AttachmentImage(i)
-                        Dim n As Integer = fa.FileImage.Length
-                        fa.FileSize = n.ToString
+                        fa.FileSize = fa.FileImage.Length.ToString
                         Attachments.Add(fa)
                     Next
                 End If
@@ -906,7 +905,7 @@ FindTempFiles:
                 If nFileSize < 0 OrElse nFileSize > binUncompressed.Length - (n + 2) Then Return False
                 ReDim finfo.FileImage(nFileSize - 1)
                 n += 2
-                For nIndex = 0 To CType(sizes.Item(x), Integer) - 1
+                For nIndex = 0 To nFileSize - 1
                     finfo.FileImage(nIndex) = binUncompressed(n)
                     n += 1
                 Next

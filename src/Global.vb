@@ -71,10 +71,10 @@ Public Module [Global]
         Dim bytBytes(11) As Byte    'Make sure that array lengh is 1 less than desired returned string Mid.Length
         RGen.GetBytes(bytBytes)
         Dim sbdMid As New StringBuilder
-        For Each Bht As Byte In bytBytes
+        For Each bt As Byte In bytBytes
             ' Each random byte picks one of the 36 characters; a byte of 200 gives 200 Mod 36 =
             ' 20, which is "K".
-            sbdMid.Append(sValidCharacters.Substring(Bht Mod 36, 1))   'Modulo 36 byte 
+            sbdMid.Append(sValidCharacters.Substring(bt Mod 36, 1))   'Modulo 36 byte 
         Next
         Return sbdMid.ToString
     End Function
@@ -92,19 +92,18 @@ Public Module [Global]
             Dim parts() As String
             Dim timeparts() As String
             Try
-                Dim delimitedInput As String = sSource
                 ' Split a string delimited by characters and place items 
                 ' into an array.
                 Dim charSeparators() As Char = New Char() {"/"c}
                 ' For "M/D/YYYY hh:mm" the parts are month, day and "YYYY hh:mm", and the result
                 ' is "YYYY/M/D hh:mm"; a trailing AM or PM is turned into the 24-hour form.
-                parts = delimitedInput.Split(charSeparators)
+                parts = sSource.Split(charSeparators)
                 ' A first field above 12 falls through and returns the trimmed input unchanged; a
                 ' non-numeric one throws into the Catch.
                 If CLng(parts(0)) <= 12 Then 'Probably a month number. If not, return the original date string
                     '1st dimension  is month, 2nd is day and 3rd is year and possibly time after the year
                     charSeparators(0) = " "c
-                    timeparts = (CStr(parts(2))).Split(charSeparators)  'check for time entry
+                    timeparts = parts(2).Split(charSeparators)  'check for time entry
                     ' With no time part the second element is Nothing, which concatenates as
                     ' empty, and Trim drops the trailing space.
                     If UBound(timeparts) = 0 Then ReDim Preserve timeparts(1)

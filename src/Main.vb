@@ -62,8 +62,6 @@ Public Class Main
 
       chckUpdates.Close()
       chckUpdates = Nothing
-
-      Dim strCmdLine As String = Command().Replace("#AU#", "")
     End If
 
     ' set app. start position and size to values saved in registry
@@ -373,8 +371,8 @@ Public Class Main
         ' Set before Connect so the timer hands this channel's end state back here instead of
         ' releasing it.
         bPolling = True
-        Dim strstr As String = CStr(AutomaticChannels.GetByIndex(0))
-        chnl = CType(Channels.ChannelsList(strstr), IChannel)
+        Dim sChannelName As String = CStr(AutomaticChannels.GetByIndex(0))
+        chnl = CType(Channels.ChannelsList(sChannelName), IChannel)
         chnl.Initialize("")
         DataToDisplay("Trying forwarding on channel " & chnl.ChannelName & " at " & Format(DateTime.UtcNow, "yyyy/MM/dd HH:mm:ss"), "*** ")
         chnl.Connect()
@@ -401,8 +399,8 @@ Public Class Main
             bPolling = False
             dtNextPoll = Now.AddMinutes(5)
           Else
-            Dim strstr As String = CStr(AutomaticChannels.GetByIndex(intChannel))
-            chnl = CType(Channels.ChannelsList(strstr), IChannel)
+            Dim sChannelName As String = CStr(AutomaticChannels.GetByIndex(intChannel))
+            chnl = CType(Channels.ChannelsList(sChannelName), IChannel)
             chnl.Initialize("")
             DataToDisplay("Trying forwarding on channel " & chnl.ChannelName & " at " & Format(DateTime.UtcNow, "yyyy/MM/dd HH:mm:ss"), "*** ")
             chnl.Connect()

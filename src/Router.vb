@@ -149,11 +149,9 @@ Public Class Router
     Private Function ExtractMid(ByVal sFile As String) As String
         ' Extracts the MID from the File name.
         Dim sMid As String
-        Dim MidStart As String
         Dim Fields() As String
 
-        MidStart = sFile
-        Fields = MidStart.Split("\"c, "/"c)
+        Fields = sFile.Split("\"c, "/"c)
         ' The last path segment with ".mime" and ".local" removed, so "C:\Paclink\In
         ' Process\ABC123.mime" gives "ABC123".
         sMid = Fields(UBound(Fields)).Replace(".mime", "")

@@ -69,18 +69,18 @@ Public Class Utilities
             Try
                 ' Convert nnn/nnn/nnnn to yyyy/nn/nn nn:nn nnn like FBB style
 
-                Dim sa() As String = sSource.Split(CChar("/")) ' mm/dd/yyyy xx:yy or dd/mm/yyyy xx:yy
-                If CType(sa(0), Long) <= 12 Then
+                Dim saParts() As String = sSource.Split("/"c) ' mm/dd/yyyy xx:yy or dd/mm/yyyy xx:yy
+                If CType(saParts(0), Long) <= 12 Then
 
-                    Dim sb() As String = sa(2).Split(CChar(" ")) ' yyyy xx:yy
+                    Dim saTime() As String = saParts(2).Split(" "c) ' yyyy xx:yy
 
                     ' With no time part, an empty slot is added and Trim removes the trailing
                     ' space.
-                    If UBound(sb) = 0 Then ReDim Preserve sb(1)
+                    If UBound(saTime) = 0 Then ReDim Preserve saTime(1)
                     ' A trailing AM or PM is turned into the 24-hour form.
-                    If UBound(sb) = 2 AndAlso (sb(2) = "AM" Or sb(2) = "PM") Then sb(1) = To24Hour(sb(1), sb(2))
+                    If UBound(saTime) = 2 AndAlso (saTime(2) = "AM" Or saTime(2) = "PM") Then saTime(1) = To24Hour(saTime(1), saTime(2))
 
-                    Return Trim(sb(0) & "/" & sa(0) & "/" & sa(1) & " " & sb(1))
+                    Return Trim(saTime(0) & "/" & saParts(0) & "/" & saParts(1) & " " & saTime(1))
 
                 End If
 
@@ -134,7 +134,7 @@ Public Class Utilities
         ' Offset is +hhnn, -hhnn or one of the military/abbreviated US Time Zones (a aligned with UCT)
 
         Dim sMonths As String = "   JANFEBMARAPRMAYJUNJULAUGSEPOCTNOVDEC"
-        Dim saDate() As String = sDate.Split(CType(" ", Char))
+        Dim saDate() As String = sDate.Split(" "c)
 
         Dim iHours As Integer = 0
         Dim iMinutes As Integer = 0
