@@ -141,7 +141,7 @@ Public Class SessionTests
                 Assert.True(File.Exists(PaclinkInProcessPath & sIn & ".mime"))
                 Route(Function() File.Exists(PaclinkAccountsPath & "N0ABC_Account\" & sIn & ".mime"))
 
-                ' The server refuses and closes: the code records Disconnected (issue 7 asks for LinkFailed).
+                ' The server refuses and closes: the channel records Disconnected, not LinkFailed.
                 c = Session(cms.Port, "wrong")
                 Assert.Contains("Login failed", SessionText(w))
                 Assert.Equal(IStates.Disconnected, c.State)
