@@ -371,8 +371,8 @@ Public Class Main
         ' Set before Connect so the timer hands this channel's end state back here instead of
         ' releasing it.
         bPolling = True
-        Dim sChannelName As String = CStr(AutomaticChannels.GetByIndex(0))
-        chnl = CType(Channels.ChannelsList(sChannelName), IChannel)
+        Dim strChannelName As String = CStr(AutomaticChannels.GetByIndex(0))
+        chnl = CType(Channels.ChannelsList(strChannelName), IChannel)
         chnl.Initialize("")
         DataToDisplay("Trying forwarding on channel " & chnl.ChannelName & " at " & Format(DateTime.UtcNow, "yyyy/MM/dd HH:mm:ss"), "*** ")
         chnl.Connect()
@@ -399,8 +399,8 @@ Public Class Main
             bPolling = False
             dtNextPoll = Now.AddMinutes(5)
           Else
-            Dim sChannelName As String = CStr(AutomaticChannels.GetByIndex(intChannel))
-            chnl = CType(Channels.ChannelsList(sChannelName), IChannel)
+            Dim strChannelName As String = CStr(AutomaticChannels.GetByIndex(intChannel))
+            chnl = CType(Channels.ChannelsList(strChannelName), IChannel)
             chnl.Initialize("")
             DataToDisplay("Trying forwarding on channel " & chnl.ChannelName & " at " & Format(DateTime.UtcNow, "yyyy/MM/dd HH:mm:ss"), "*** ")
             chnl.Connect()
